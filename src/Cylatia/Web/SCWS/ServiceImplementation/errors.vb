@@ -1,0 +1,139 @@
+Imports System.Data.SqlClient
+Imports System.Data.OleDb
+Imports IBM.Data.Informix
+Imports System.Windows.Forms
+Namespace Cylatia.Web.SCWS.ServiceImplementation
+'This module contains error handling routines based on the type of the exception thrown by the database.
+Friend Class errors
+
+#Region "IISQLException"
+
+    Public Function IISQLException( _
+            ByVal ex As SqlException, _
+            ByVal showerror As Boolean, _
+            ByVal logerror As Boolean, _
+            ByVal emailError As Boolean, _
+            ByVal IISystem As String, _
+            ByVal SendingEmail As String, _
+            ByVal smtpserver As String _
+    ) As Integer
+        Dim i As Integer
+        Dim errstr As String
+
+        errstr = ""
+        IISQLException = ex.Number
+
+        ' compile error string:
+        For i = 0 To ex.Errors.Count - 1
+
+            errstr = errstr & "SQL Error # " & i & vbCrLf
+            errstr = errstr & "-------------" & vbCrLf
+            errstr = errstr & "   Message = " & CType(ex.Errors(i), SqlError).Message & vbCrLf
+            errstr = errstr & "    Server = " & CType(ex.Errors(i), SqlError).Server & vbCrLf
+            errstr = errstr & "     Class = " & CType(ex.Errors(i), SqlError).Class & vbCrLf
+            errstr = errstr & "    Number = " & CType(ex.Errors(i), SqlError).Number & vbCrLf
+            errstr = errstr & "     State = " & CType(ex.Errors(i), SqlError).State & vbCrLf
+            errstr = errstr & "    Source = " & CType(ex.Errors(i), SqlError).Source & vbCrLf
+            errstr = errstr & " Procedure = " & CType(ex.Errors(i), SqlError).Procedure & vbCrLf
+            errstr = errstr & "   Line No = " & CType(ex.Errors(i), SqlError).LineNumber & vbCrLf
+            errstr = errstr & vbCrLf
+
+        Next i
+
+        If showerror = True Then
+
+        End If
+
+        If logerror = True Then
+        End If
+
+        If emailError = True Then
+
+        End If
+
+    End Function
+
+#End Region
+
+#Region "IIOleDBException"
+
+    Public Shared Function IIOleDBException( _
+                ByVal ex As OleDbException, _
+                ByVal showerror As Boolean, _
+                ByVal logerror As Boolean, _
+                ByVal emailError As Boolean, _
+                ByVal IISystem As String, _
+                ByVal SendingEmail As String, _
+                ByVal smtpserver As String _
+    ) As Integer
+        Dim i As Integer
+        Dim errstr As String
+
+        IIOleDBException = ex.ErrorCode
+        ' compile error string:
+        For i = 0 To ex.Errors.Count - 1
+
+            errstr = errstr & "OLEDB Error # " & i & vbCrLf
+            errstr = errstr & "-------------" & vbCrLf
+            errstr = errstr & "   Message = " & CType(ex.Errors(i), OleDbError).Message & vbCrLf
+            errstr = errstr & "    Native = " & CType(ex.Errors(i), OleDbError).NativeError.ToString & vbCrLf
+            errstr = errstr & " SQL State = " & CType(ex.Errors(i), OleDbError).SQLState.ToString & vbCrLf
+            errstr = errstr & "    Source = " & CType(ex.Errors(i), OleDbError).Source & vbCrLf
+            errstr = errstr & vbCrLf
+        Next i
+
+        If showerror = True Then
+
+        End If
+
+        If logerror = True Then
+        End If
+
+        If emailError = True Then
+
+        End If
+    End Function
+#End Region
+
+#Region "IIifxException"
+    Public Shared Function IIifxException( _
+                ByVal ex As IfxException, _
+                ByVal showerror As Boolean, _
+                ByVal logerror As Boolean, _
+                ByVal emailError As Boolean, _
+                ByVal IISystem As String, _
+                ByVal SendingEmail As String, _
+                ByVal SMTPServer As String _
+    ) As Integer
+        Dim i As Integer
+        Dim errstr As String
+        errstr = "System:" & IISystem & vbCrLf
+        For i = 0 To ex.Errors.Count - 1
+
+            errstr = errstr & "OLEDB Error # " & i & vbCrLf
+            errstr = errstr & "-------------" & vbCrLf
+            errstr = errstr & "   Message = " & CType(ex.Errors(i), IfxError).Message & vbCrLf
+            errstr = errstr & "    Native = " & CType(ex.Errors(i), IfxError).NativeError.ToString & vbCrLf
+            errstr = errstr & " SQL State = " & CType(ex.Errors(i), IfxError).SQLState.ToString & vbCrLf
+            errstr = errstr & vbCrLf
+        Next i
+
+        ' show error message
+        If showerror = True Then
+            MessageBox.Show(errstr, "SQL Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End If
+
+        If logerror = True Then
+        End If
+
+        If emailError = True Then
+
+        End If
+
+        IIifxException = ex.ErrorCode
+    End Function
+#End Region
+
+End Class
+
+End Namespace
