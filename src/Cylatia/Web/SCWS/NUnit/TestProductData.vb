@@ -11,7 +11,7 @@ Namespace Cylatia.Web.SCWS.NUnit
 <TestFixture()> _
 Public Class TestProductData
 
-    Dim cProductData As ProductData
+    Dim cProductData As ServiceImplementation.ProductData
     ''' <summary>
     ''' cTestCredtr is used both as the login name and as the creditor filter.
     ''' </summary>
@@ -25,7 +25,7 @@ Public Class TestProductData
 #Region "Product Data Tests"
 
     <Test()> Public Sub NZGetProductDataByShippingRef()
-        cProductData = New ProductData
+        cProductData = New ServiceImplementation.ProductData
 
         Dim p_ProductDataResponse As New ProductDataResponse
         Dim p_ProductDataRequest As New ProductDataRequest
@@ -45,7 +45,7 @@ Public Class TestProductData
     End Sub
 
     <Test()> Public Sub NZGetProductDataByCredtr()
-        cProductData = New ProductData
+        cProductData = New ServiceImplementation.ProductData
 
         Dim p_ProductDataResponse As New ProductDataResponse
         Dim p_ProductDataRequest As New ProductDataRequest
@@ -64,7 +64,7 @@ Public Class TestProductData
     ''' This uses the AU shipping reference "51558" with the same supplier login as the NZ test.
     ''' </summary>
     <Test()> Public Sub AUSGetProductDataByShippingRef()
-        cProductData = New ProductData
+        cProductData = New ServiceImplementation.ProductData
 
         Dim p_ProductDataResponse As New ProductDataResponse
         Dim p_ProductDataRequest As New ProductDataRequest
@@ -83,7 +83,7 @@ Public Class TestProductData
     ''' This request is identical to NZGetProductDataByCredtr, since no field in it names a country.
     ''' </summary>
     <Test()> Public Sub AUSGetProductDataByCredtr()
-        cProductData = New ProductData
+        cProductData = New ServiceImplementation.ProductData
 
         Dim p_ProductDataResponse As New ProductDataResponse
         Dim p_ProductDataRequest As New ProductDataRequest

@@ -36,10 +36,10 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
                 Dim lvCMD As SqlClient.SqlCommand
                 Dim lvCMDAcc As SqlClient.SqlCommand
 
-                lvConnStrXX = Configuration.ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString
+                lvConnStrXX = System.Configuration.ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString
                 lvConnXX = New SqlClient.SqlConnection(lvConnStrXX)
 
-                lvConnStrXX = Configuration.ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString
+                lvConnStrXX = System.Configuration.ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString
                 lvConnAcc = New SqlClient.SqlConnection(lvConnStrXX)
 
 
@@ -111,7 +111,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
 
                                 lvFabricData.Material = Trim(lvRDR.Item("material"))
                                 lvFabricData.Range = Trim(lvRDR.Item("range"))
-                                lvConnStrXX = Configuration.ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString
+                                lvConnStrXX = System.Configuration.ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString
 
                                 lvRDR.Close()
                                 lvSQLString = "Select * from x02_fabspec where product = @Product"
@@ -405,7 +405,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
             Try
 
 
-                lvConnStrXX = Configuration.ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString
+                lvConnStrXX = System.Configuration.ConfigurationManager.ConnectionStrings("DefaultIFX").ConnectionString
                 Dim conn1 As New IfxConnection()
                 conn1.ConnectionString = lvConnStrXX
                 conn1.Open()
@@ -422,7 +422,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
                 lvCheck1 = CMD1.ExecuteScalar().ToString
                 lvReturnInt = CMD2.ExecuteNonQuery()
                 lvCheck2 = CMD1.ExecuteScalar().ToString
-                If lvCheck2 <> lvCheck1 Then
+                If lvCheck2 = lvCheck1 Then
                     Throw New Exception("DB Locked")
                 End If
                 lvReturn = "INR" & lvCheck2
@@ -448,7 +448,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
                 Dim lvConnString As String
 
 
-                lvConnString = Configuration.ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString
+                lvConnString = System.Configuration.ConfigurationManager.ConnectionStrings("DefaultIFX").ConnectionString
                 lvConn = New IfxConnection()
                 lvConn.ConnectionString = lvConnString
                 lvConn.Open()
@@ -551,10 +551,10 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
                 Dim lvCMD As SqlClient.SqlCommand
                 Dim lvCMDAcc As SqlClient.SqlCommand
 
-                lvConnStrXX = Configuration.ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString
+                lvConnStrXX = System.Configuration.ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString
                 lvConnXX = New SqlClient.SqlConnection(lvConnStrXX)
 
-                lvConnStrXX = Configuration.ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString
+                lvConnStrXX = System.Configuration.ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString
                 lvConnAcc = New SqlClient.SqlConnection(lvConnStrXX)
 
 
@@ -647,7 +647,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
                             lvFabricData.Material = Trim(lvRDR.Item("material"))
                             lvFabricData.Range = Trim(lvRDR.Item("range"))
 
-                            lvConnStrXX = Configuration.ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString
+                            lvConnStrXX = System.Configuration.ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString
 
                             'here has done this fab before
                             If lvFabData.CoverName = lvFabricCoverName Then

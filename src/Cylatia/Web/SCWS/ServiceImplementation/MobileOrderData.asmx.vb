@@ -33,7 +33,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
       Dim lcResponse As New Cylatia.Web.SCWS.ServiceContracts.MobileOlineitemsDataResponse
 
       Dim lcOlineitemsCollection As New Cylatia.Web.SCWS.BusinessEntities.OlineitemsCollection
-      Dim lsConnstring As String = "Database=orders;Server=dbserver_tcp;Host=203.0.113.2;Service=1234;User ID=<user id>;Password=<password>"
+      Dim lsConnstring As String = System.Configuration.ConfigurationManager.ConnectionStrings("DefaultIFX").ConnectionString
       Dim conn As IfxConnection = New IfxConnection
       conn.ConnectionString = lsConnstring
       conn.Open()

@@ -164,7 +164,7 @@ Public Class PurchaseOrders
 
 
         If Not cLoginCheck.RemoteLabelSvcCheck(POStatusRequest.LoginToken) Then
-            Throw New Security.SecurityException("Login/Password Invalid")
+            Throw New System.Security.SecurityException("Login/Password Invalid")
         End If
 
         Dim sCommand As String

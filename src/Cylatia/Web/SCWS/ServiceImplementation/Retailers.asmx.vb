@@ -26,7 +26,7 @@ Public Class Retailers
 
     Public Function GetRetailersByPriceBook(ByVal RetailerListRequest As ServiceContracts.RetailerListRequest) As ServiceContracts.RetailerListResponse Implements IRetailers.GetRetailersByPriceBook
         If Not cLoginCheck.RetailersSvcCheck(RetailerListRequest) Then
-            Throw New Security.SecurityException("Login/Password Invalid")
+            Throw New System.Security.SecurityException("Login/Password Invalid")
         End If
         Dim l_Retailer As DataTypes.RetailerData = Nothing
         Dim l_RetailerCollection As DataTypes.RetailerDataCollection
@@ -131,14 +131,14 @@ Public Class Retailers
         Select Case UCase(RetailerListRequest.LoginToken.Login)
             Case "GARDAREL"
                 If RetailerListRequest.LoginToken.Password <> "<PASSWORD_1>" Then
-                    Throw New Security.SecurityException("Login/Password Invalid")
+                    Throw New System.Security.SecurityException("Login/Password Invalid")
                 End If
             Case "CYLATIA"
                 If RetailerListRequest.LoginToken.Password <> "<PASSWORD_2>" Then
-                    Throw New Security.SecurityException("Login/Password Invalid")
+                    Throw New System.Security.SecurityException("Login/Password Invalid")
                 End If
             Case Else
-                Throw New Security.SecurityException("Login/Password Invalid")
+                Throw New System.Security.SecurityException("Login/Password Invalid")
         End Select
 
         Dim l_SqlWhere As String

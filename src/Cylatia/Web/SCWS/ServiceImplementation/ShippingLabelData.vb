@@ -829,7 +829,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
 
                             Debug.Print("Get Fabric - " & Trim(lvds.Tables("polineitems").Rows(intidx).Item("notes").ToString))
                             Debug.Print(Date.Now.ToString & " Start")
-                            lcGuide = cDAL.Dlookup(New ConfigSettings(DataProviderType.Informix, strConnection), "product", "oproduct", "description like '" & Replace(Trim(lvds.Tables("polineitems").Rows(intidx).Item("notes").ToString), "'", "''") & "%'")
+                            lcGuide = cDAL.Dlookup(New ConfigSettings(DataProviderType.Sql, strConnection), "product", "oproduct", "description like '" & Replace(Trim(lvds.Tables("polineitems").Rows(intidx).Item("notes").ToString), "'", "''") & "%'")
 
                             Debug.Print(Date.Now.ToString & " End")
                             If lcGuide.Length > 2 Then
