@@ -37,19 +37,19 @@ CREATE TABLE polineitems (shipping_ref TEXT, line_no INTEGER NOT NULL, our_ref T
 -- Orders
 CREATE TABLE oinvoices (invoice TEXT PRIMARY KEY, debtor TEXT, reference TEXT, order_status TEXT, carrier TEXT, store TEXT);
 CREATE TABLE onotes (account TEXT, major TEXT, minor TEXT, note1 TEXT);
-CREATE TABLE olineitems (claim_rate REAL, claim_type TEXT, claim_value REAL, cost REAL, debtor TEXT, disc_group TEXT, disc_rate REAL,
-  disc_type TEXT, disc_value REAL, fe_code TEXT, fe_price REAL, fe_rate REAL, fe_value REAL, inv_date DATETIME, inv_line INTEGER,
-  inv_unique INTEGER, invoice TEXT, komment TEXT, location TEXT, normal_price REAL, pack TEXT, price REAL, product TEXT, qty_ordered REAL,
-  qty_sold REAL, shipment_serial TEXT, stock_code TEXT, stock_quantity REAL, store TEXT, tax REAL, tax_rate REAL, this_id INTEGER,
-  value REAL, volume REAL, weight REAL);
-CREATE TABLE obill (bill_item INTEGER, cost_each REAL, description TEXT, due_date DATETIME, inv_line INTEGER, inv_unique INTEGER,
-  invoice TEXT, komment TEXT, last_cost REAL, location TEXT, qty_required REAL, raw_material TEXT, this_id INTEGER);
+CREATE TABLE olineitems (claim_rate FLOAT, claim_type TEXT, claim_value FLOAT, cost FLOAT, debtor TEXT, disc_group TEXT, disc_rate FLOAT,
+  disc_type TEXT, disc_value FLOAT, fe_code TEXT, fe_price FLOAT, fe_rate FLOAT, fe_value FLOAT, inv_date DATETIME, inv_line INTEGER,
+  inv_unique INTEGER, invoice TEXT, komment TEXT, location TEXT, normal_price FLOAT, pack TEXT, price FLOAT, product TEXT, qty_ordered FLOAT,
+  qty_sold FLOAT, shipment_serial TEXT, stock_code TEXT, stock_quantity FLOAT, store TEXT, tax FLOAT, tax_rate FLOAT, this_id INTEGER,
+  value FLOAT, volume FLOAT, weight FLOAT);
+CREATE TABLE obill (bill_item INTEGER, cost_each FLOAT, description TEXT, due_date DATETIME, inv_line INTEGER, inv_unique INTEGER,
+  invoice TEXT, komment TEXT, last_cost FLOAT, location TEXT, qty_required FLOAT, raw_material TEXT, this_id INTEGER);
 CREATE TABLE ostatus_log (invoice TEXT, debtor TEXT, old_status TEXT, new_status TEXT, chg_date TEXT, chg_user TEXT, chg_time TEXT);
 
 -- Products and fabrics
 CREATE TABLE oproduct (product TEXT PRIMARY KEY, description TEXT, alpha_lookup TEXT, pack_qty INTEGER);
-CREATE TABLE isupplier (supp_code TEXT, supp_description TEXT, product TEXT, cubic REAL, obsolete TEXT, credtr TEXT);
-CREATE TABLE istock (product TEXT PRIMARY KEY, weight REAL, serial_option TEXT);
+CREATE TABLE isupplier (supp_code TEXT, supp_description TEXT, product TEXT, cubic FLOAT, obsolete TEXT, credtr TEXT);
+CREATE TABLE istock (product TEXT PRIMARY KEY, weight FLOAT, serial_option TEXT);
 CREATE TABLE ibill (this_id INTEGER PRIMARY KEY, product TEXT, raw_material TEXT, qty_required INTEGER);
 CREATE TABLE isku (product TEXT, cover TEXT, cust_description TEXT, cust_cover TEXT, cust_range TEXT, sku TEXT, barcode TEXT,
   dimensions TEXT, volume TEXT, weight TEXT);
@@ -57,8 +57,8 @@ CREATE TABLE x02_fabric (product TEXT PRIMARY KEY, name TEXT, colour TEXT, mater
 CREATE TABLE x02_fabspec (product TEXT, care_label TEXT, type TEXT, care_type TEXT, base_1 TEXT, base_2 TEXT, pile_1 TEXT, pile_2 TEXT,
   pile_3 TEXT, pile_4 TEXT, b_nm1 TEXT, b_nm2 TEXT, name_1 TEXT, name_2 TEXT, name_3 TEXT, name_4 TEXT, pcb1 INTEGER, pcb2 INTEGER,
   pc_1 INTEGER, pc_2 INTEGER, pc_3 INTEGER, pc_4 INTEGER);
-CREATE TABLE x02_roll_master (roll_code TEXT PRIMARY KEY, avail_meters REAL, colour TEXT, die_lot TEXT, location TEXT, marking TEXT,
-  meters REAL, mill TEXT, name TEXT, po_number TEXT, rec_date DATETIME, rec_meters REAL, rec_yards REAL, status TEXT, supplier TEXT);
+CREATE TABLE x02_roll_master (roll_code TEXT PRIMARY KEY, avail_meters FLOAT, colour TEXT, die_lot TEXT, location TEXT, marking TEXT,
+  meters FLOAT, mill TEXT, name TEXT, po_number TEXT, rec_date DATETIME, rec_meters FLOAT, rec_yards FLOAT, status TEXT, supplier TEXT);
 CREATE TABLE mace_header (next_ibatch INTEGER);
 
 -- Warehouse
@@ -82,7 +82,7 @@ CREATE TABLE x02_container (container TEXT PRIMARY KEY, vessel TEXT, store TEXT,
 CREATE TABLE x02_manifest (this_id INTEGER, invoice TEXT, product TEXT, pre_ship TEXT, ship_date DATETIME, debtor TEXT, store TEXT,
   carrier TEXT, reference TEXT, container TEXT, status TEXT, komment TEXT, vessel TEXT, eta_date TEXT, port TEXT, destination TEXT);
 CREATE TABLE x02_stktake (reference TEXT, sdate DATETIME, stime TEXT, invoice TEXT, location TEXT, line INTEGER, item INTEGER,
-  bitem INTEGER, product TEXT, user TEXT, lqty REAL, lcost REAL, bqty REAL, bcost REAL, bline INTEGER);
+  bitem INTEGER, product TEXT, user TEXT, lqty FLOAT, lcost FLOAT, bqty FLOAT, bcost FLOAT, bline INTEGER);
 CREATE TABLE x02_prod_stocktake (reference TEXT, sdate DATETIME, stime TEXT, invoice TEXT, location TEXT, line INTEGER, item INTEGER,
-  bline INTEGER, bitem INTEGER, pitem INTEGER, barcode TEXT, product TEXT, user TEXT, lqty REAL, lcost REAL, bqty REAL, bcost REAL,
+  bline INTEGER, bitem INTEGER, pitem INTEGER, barcode TEXT, product TEXT, user TEXT, lqty FLOAT, lcost FLOAT, bqty FLOAT, bcost FLOAT,
   date_entered DATETIME, time_entered TEXT);
