@@ -61,13 +61,15 @@ Namespace Tests
 
     End Module
 
-    ''' <summary>Makes the test database once for the whole run.</summary>
+    ''' <summary>Makes the test database once for the whole run, and starts the SQL Server stand-in on it.</summary>
     <SetUpFixture()> _
     Public Class TestRun
 
         <OneTimeSetUp()> _
         Public Sub MakeDatabase()
             TestDatabase.Create()
+            Dim server As String = New SqlClient.SqlConnectionStringBuilder(ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString).DataSource
+            SqlServerStandIn.TdsServer.Start(Integer.Parse(server.Split(","c)(1)), TestDatabase.FilePath)
         End Sub
 
     End Class
