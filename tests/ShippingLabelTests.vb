@@ -70,7 +70,7 @@ Namespace Tests
             Assert.AreEqual("JANE DOE|1 MAIN ST|CITY|REF500|500||2000", String.Join("|", first.CustName.Trim, first.Address1.Trim, first.Address3.Trim, first.CustRef, first.InvoiceNo, first.Area, first.PostCode))
             Assert.AreEqual("Cust sofa|SKU1|9300|2x1|3|40|MERIDIAN|999", String.Join("|", first.CustDescription, first.CustSKU, first.CustBarCode, first.CustDimensions, first.CustVolume, first.CustWeight, first.Brand, first.LabelType))
             Dim component As ShippingLabel = response.ShippingLabels(2)
-            Assert.AreEqual("R1|Leg|SR1|Supp leg|||", String.Join("|", component.Code, component.Model, component.SuppItemCode, component.SuppItem, component.CustName, component.CustSKU))
+            Assert.AreEqual("R1|Leg|SR1|Supp leg||", String.Join("|", component.Code, component.Model, component.SuppItemCode, component.SuppItem, component.CustName, component.CustSKU))
             Assert.AreEqual("S1103|1|1", String.Join("|", response.ShippingLabels(4).SerialNo, response.ShippingLabels(4).LabelNo, response.ShippingLabels(4).LabelTotal))
         End Sub
 
