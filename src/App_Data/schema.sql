@@ -65,7 +65,7 @@ CREATE TABLE mace_header (next_ibatch INTEGER);
 CREATE TABLE mace_param (key1 TEXT, key2 TEXT);
 CREATE TABLE iuser_info (user_year_no INTEGER, user_period INTEGER);
 CREATE TABLE ion_hand (shipment_serial TEXT NOT NULL, product TEXT NOT NULL, year_no INTEGER NOT NULL, period INTEGER NOT NULL,
-  description TEXT, qty_on_hand INTEGER, qty_committed INTEGER, location TEXT, store TEXT, pack_qty INTEGER,
+  description TEXT, qty_on_hand INTEGER, qty_committed INTEGER, location TEXT, store TEXT,
   PRIMARY KEY (shipment_serial, product, year_no, period));
 CREATE TABLE ion_hand_move (shipment_serial TEXT, product TEXT, description TEXT, move_type TEXT, move_date DATETIME, move_time TEXT,
   new_location TEXT, move_user TEXT, old_location TEXT, barcode TEXT);

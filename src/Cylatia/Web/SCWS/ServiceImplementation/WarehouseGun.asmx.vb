@@ -252,7 +252,7 @@ Public Class WarehouseGun
                         X_serial = Me.GetLocalTable("select * from x02_cont_load where invoice = ?", LocalDataSet, "w_cont_load", invoice)
                         X_serial = Me.GetLocalTable("select * from ion_hand where shipment_serial = ? and year_no = ? and period = ?", LocalDataSet, "w_ion_hand", invoice, Me.iuser_year_no, Me.iuser_period)
                         X_serial = Me.GetLocalTable("select * from oproduct where product = ?", LocalDataSet, "w_product", LocalDataSet.Tables("w_ion_hand").Rows(0)("product").ToString)
-                        If LocalDataSet.Tables("w_ion_hand").Rows(0)("product").ToString < "B" And LocalDataSet.Tables("w_ion_hand").Rows(0)("pack_qty").ToString = "1" Then
+                        If LocalDataSet.Tables("w_ion_hand").Rows(0)("product").ToString < "B" And LocalDataSet.Tables("w_product").Rows(0)("pack_qty").ToString = "1" Then
                             pWHQM.whItem = "L"
                         Else
                             pWHQM.whItem = "M"
@@ -497,6 +497,7 @@ Public Class WarehouseGun
         Dim check_it As Long = 0
 
         Me.initDBConnection()
+        Dim stocktakecmdbuilder As New SqlClient.SqlCommandBuilder(whDataAdapter)
 
         Try
             ' Get iuser_info table into LocalDataset

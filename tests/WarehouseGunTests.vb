@@ -1,0 +1,108 @@
+Imports Cylatia.Web.SCWS.ServiceContracts
+Imports Cylatia.Web.SCWS.ServiceImplementation
+Imports Codes = Cylatia.Web.SCWS.ServiceContracts.WarehouseQueryMessage.warehouseResultcodes
+
+Namespace Tests
+
+    <TestFixture()> _
+    Public Class WarehouseGunTests
+
+        <SetUp()> _
+        Public Sub Rows()
+            TestDatabase.Clear()
+            TestDatabase.Exec("insert into iuser_info values (2026, 12)")
+            TestDatabase.Exec("insert into x02_cont_load (barcode, invoice, acode, mcode, material, location, line, no_of_packs, debtor) values " & _
+                              "('12345601001', 'S12345', 'A1', 'M1', 'MAT1', 'STORE', 1, 2, 'D1'), ('12345601002', 'S12345', 'A2', 'M2', 'MAT2', 'STORE', 2, 2, 'D1')")
+            TestDatabase.Exec("insert into ion_hand values ('S12345', 'A1', 2026, 12, 'Sofa', 3, 1, 'WH01 BAY01', 'F'), ('S12345', 'A1', 2025, 12, 'Old year', 9, 9, 'X', 'F'), " & _
+                              "('S99999', 'A5', 2026, 12, 'Chair', 1, 0, 'WH02 BAY02', 'F')")
+            TestDatabase.Exec("insert into olineitems (invoice, debtor, shipment_serial, inv_date) values ('J00001', 'D1', 'S12345', '2026-11-01 00:00:00')")
+            TestDatabase.Exec("insert into oinvoices (invoice, debtor, order_status, carrier, store) values ('J00001', 'D1', '40', '0123456789CARRIER3', 'AUSPER')")
+            TestDatabase.Exec("insert into oproduct values ('A1', 'Sofa arm', 'ARM', 1), ('A5', 'Chair', 'CHAIR', 1)")
+        End Sub
+
+        Private Shared Function Message(ByVal serial As String) As WarehouseQueryMessage
+            Return New WarehouseQueryMessage With {.IOHSerial = serial, .Barcode = "", .login = "ann"}
+        End Function
+
+        <Test()> _
+        Public Sub QuerySerialByBarcodeGivesTheOnHandRecordAndItsOrder()
+            TestDatabase.Exec("insert into oruns (run_id, invoice, check_flag) values ('R1', 'J00001', 'A')")
+            Dim reply As WarehouseQueryMessage = New WarehouseGun().QuerySerial(Message("12345601001"))
+            Assert.AreEqual(Codes.QUERYOK, reply.ResultCode)
+            Assert.AreEqual("S12345|A1|Sofa|3|1|WH01 BAY01|12345601001|J00001|D1|R1|A", String.Join("|", reply.IOHSerial, reply.IOHGeneralProduct, reply.IOHDescription, reply.IOHQtyOnHand, reply.IOHQtyCommitted, _
+                reply.IOHLocation, reply.Barcode, reply.Invoice, reply.Debtor, reply.RunID, reply.CheckFlag))
+        End Sub
+
+        <Test()> _
+        Public Sub QuerySerialOfASerialListsItsBarcodesOrFindsNothing()
+            Dim reply As WarehouseQueryMessage = New WarehouseGun().QuerySerial(Message("S12345"))
+            Assert.AreEqual(Codes.MULTIPLESERIALS, reply.ResultCode)
+            Assert.AreEqual("12345601001 A1 STORE,12345601002 A2 STORE", String.Join(",", reply.OptionalCodes.ConvertAll(Function(c) c.Code & " " & c.Description)))
+            Assert.AreEqual(Codes.GENERALFAULT, New WarehouseGun().QuerySerial(Message("S99999")).ResultCode)
+            Assert.AreEqual(Codes.QUERYNOMATCH, New WarehouseGun().QuerySerial(Message("NOPE")).ResultCode)
+        End Sub
+
+        <Test()> _
+        Public Sub QuerySerialForALocationChangeGivesTheItem()
+            Dim request As WarehouseQueryMessage = Message("12345601001")
+            request.whAction = WarehouseQueryMessage.warehouseAction.LOCNCHANGE
+            Dim reply As WarehouseQueryMessage = New WarehouseGun().QuerySerial(request)
+            Assert.AreEqual(Codes.QUERYOK, reply.ResultCode)
+            Assert.AreEqual("L|A1|Sofa arm|3|A1|S12345|12345601001|WH01 BAY01", String.Join("|", reply.whItem, reply.IOHItemProduct, reply.IOHDescription, reply.IOHQtyOnHand, reply.IOHSuiteProduct, reply.IOHSerial, reply.Barcode, reply.IOHLocation))
+            request = Message("S99999")
+            request.whAction = WarehouseQueryMessage.warehouseAction.LOCNCHANGE
+            reply = New WarehouseGun().QuerySerial(request)
+            Assert.AreEqual("L|A5|Chair|1|WH02 BAY02", String.Join("|", reply.whItem, reply.IOHItemProduct, reply.IOHDescription, reply.IOHQtyOnHand, reply.IOHLocation))
+        End Sub
+
+        <Test()> _
+        Public Sub MoveStockLogsTheMoveAndUpdatesStockAndBarcode()
+            Dim request As New WarehouseQueryMessage With {.IOHSerial = "S12345", .IOHSuiteProduct = "A1", .IOHItemProduct = "A1", .IOHDescription = "Sofa", .login = "ann", _
+                .IOHLocation = "WH09 BAY09", .IOHOldLocation = "WH01 BAY01", .Barcode = "12345601001"}
+            Assert.AreEqual(Codes.IOHMOVECOMPLETE, New WarehouseGun().MoveStock(request).ResultCode)
+            Dim move As DataRow = TestDatabase.Query("select * from ion_hand_move").Rows(0)
+            Assert.AreEqual("S12345|A1|LOCN|WH09 BAY09|WH01 BAY01|ann|12345601001", String.Join("|", move("shipment_serial"), move("product"), move("move_type"), move("new_location"), move("old_location"), move("move_user"), move("barcode")))
+            Assert.AreEqual(Today, move("move_date"))
+            Assert.AreEqual("WH09 BAY09", TestDatabase.Scalar("select location from ion_hand where shipment_serial = 'S12345' and year_no = 2026"))
+            Assert.AreEqual("X", TestDatabase.Scalar("select location from ion_hand where shipment_serial = 'S12345' and year_no = 2025"))
+            Assert.AreEqual("WH09 ", TestDatabase.Scalar("select location from x02_cont_load where barcode = '12345601001'"))
+            request.login = ""
+            Assert.AreEqual(Codes.IOHMOVEDBFAULT, New WarehouseGun().MoveStock(request).ResultCode)
+        End Sub
+
+        <Test()> _
+        Public Sub StockTakeItemRecordsTheTakeAndMovesTheStock()
+            Dim request As WarehouseQueryMessage = Message("12345601001")
+            request.IOHLocation = "BAY05"
+            Dim reply As WarehouseQueryMessage = New WarehouseGun().StockTakeItem(request)
+            Assert.AreEqual(Codes.QUERYOK, reply.ResultCode)
+            Assert.AreEqual("WH01 BAY05", reply.IOHOldLocation)
+            Assert.AreEqual("WH01 BAY05", TestDatabase.Scalar("select location from ion_hand where shipment_serial = 'S12345' and year_no = 2026"))
+            Assert.AreEqual("BAY05", TestDatabase.Scalar("select location from x02_cont_load where barcode = '12345601001'"))
+            Dim zapped As DataRow = TestDatabase.Query("select * from x02_zapped").Rows(0)
+            Assert.AreEqual("12345601001|BAY05|WH01 BAY01|F|ann", String.Join("|", zapped("barcode"), zapped("location"), zapped("inv_location"), zapped("inv_store"), zapped("zap_user")))
+            Assert.AreEqual(1L, TestDatabase.Scalar("select count(*) from x02_zap_log"))
+            Dim move As DataRow = TestDatabase.Query("select * from ion_hand_move").Rows(0)
+            Assert.AreEqual("S12345|A1|STKTK|WH01 BAY05|WH01 BAY01|ann", String.Join("|", move("shipment_serial"), move("product"), move("move_type"), move("new_location"), move("old_location"), move("move_user")))
+        End Sub
+
+        <Test()> _
+        Public Sub StockTakeItemOfAZappedBarcodeOrOfNoStock()
+            TestDatabase.Exec("insert into x02_cont_load (barcode, invoice, acode, line) values ('12345670001', 'S12345', 'A1', 1), ('55555501001', 'S55555', 'A1', 1)")
+            TestDatabase.Exec("insert into x02_zapped (barcode, location) values ('12345670001', 'OLD')")
+            TestDatabase.Exec("insert into ion_hand values ('123456', 'A1', 2026, 12, 'Sofa', 1, 0, 'WH01 BAY01', 'F')")
+            Dim request As WarehouseQueryMessage = Message("1234567001")
+            request.IOHLocation = "BAY07"
+            Dim reply As WarehouseQueryMessage = New WarehouseGun().StockTakeItem(request)
+            Assert.AreEqual(Codes.STKMOVED, reply.ResultCode)
+            Assert.AreEqual("BAY07", TestDatabase.Scalar("select location from x02_zapped where barcode = '12345670001'"))
+            Assert.AreEqual("WH01 BAY07|WH01 BAY07", TestDatabase.Scalar("select location from ion_hand where shipment_serial = '123456'") & "|" & reply.IOHOldLocation)
+            request = Message("55555501001")
+            request.IOHLocation = "BAY07"
+            Assert.AreEqual(Codes.NOONHAND3, New WarehouseGun().StockTakeItem(request).ResultCode)
+            Assert.AreEqual("NOONHAND", TestDatabase.Scalar("select inv_location from x02_zapped where barcode = '55555501001'"))
+        End Sub
+
+    End Class
+
+End Namespace
