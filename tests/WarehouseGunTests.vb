@@ -103,6 +103,83 @@ Namespace Tests
             Assert.AreEqual("NOONHAND", TestDatabase.Scalar("select inv_location from x02_zapped where barcode = '55555501001'"))
         End Sub
 
+        <Test()> _
+        Public Sub GetListOfEachListType()
+            TestDatabase.Exec("insert into oruns (run_id, invoice, check_flag) values ('R1', 'J1', 'A'), ('R1', 'J2', 'L'), ('R2', 'J3', 'U'), ('R3', 'J4', null), ('R4', 'J5', 'A')")
+            TestDatabase.Exec("insert into x02_truck_load (run_id, load_seq) values ('R1', 3), ('R1', 7)")
+            TestDatabase.Exec("insert into mace_param values ('STORE', 'S1'), ('STORE', 'S2'), ('LZBLOCN', 'L1'), ('OTHER', 'O1')")
+            TestDatabase.Exec("insert into x02_container (container, status) values ('C1', 'COMPLETED'), ('C2', 'CLOSED'), ('C3', 'OPEN')")
+            Dim list As Func(Of WarehouseQueryMessage.warehouseListType, String, WarehouseQueryMessage) = _
+                Function(type, runId) New WarehouseGun().GetListOf(type, New WarehouseQueryMessage With {.RunID = runId})
+            Dim describe As Func(Of WarehouseQueryMessage, String) = Function(m) String.Join(",", m.OptionalCodes.ConvertAll(Function(c) c.Code & ":" & c.Description))
+            CollectionAssert.AreEquivalent(New String() {"R1:", "R4:"}, list(WarehouseQueryMessage.warehouseListType.ACTIVERUNSONLY, "").OptionalCodes.ConvertAll(Function(c) c.Code & ":" & c.Description))
+            Assert.AreEqual("R1:7", describe(list(WarehouseQueryMessage.warehouseListType.ACTIVERUNSWITHMAXLOADSEQUENCE, "R1")))
+            Assert.AreEqual("S1:STORE,S2:STORE,L1:LOCN", describe(list(WarehouseQueryMessage.warehouseListType.YORKBARSTORE, "")))
+            Assert.AreEqual(Codes.CONTAINERCOMPLETED, list(WarehouseQueryMessage.warehouseListType.CONTAINERSTATUS, "C1").ResultCode)
+            Assert.AreEqual(Codes.CONTAINERCLOSED, list(WarehouseQueryMessage.warehouseListType.CONTAINERSTATUS, "C2").ResultCode)
+            Assert.AreEqual(Codes.CONTAINEREXISTS, list(WarehouseQueryMessage.warehouseListType.CONTAINERSTATUS, "C3").ResultCode)
+            Assert.AreEqual(Codes.CONTAINERNOTFOUND, list(WarehouseQueryMessage.warehouseListType.CONTAINERSTATUS, "C9").ResultCode)
+        End Sub
+
+        <Test()> _
+        Public Sub AddItemToRunOfATruckLoadMovesTheJobToANewRun()
+            TestDatabase.Exec("insert into oruns (run_id, invoice, check_flag, run_date, run_carrier1) values ('R1', 'J00002', 'A', '2026-12-01 00:00:00', 'TRUCK1'), ('R0', 'J00001', 'A', null, '')")
+            Dim request As New WarehouseQueryMessage With {.Barcode = "ZZ0001", .Invoice = "J00001", .RunID = "r1", .IOHQtyCommitted = 4, .login = "ann"}
+            Dim reply As WarehouseQueryMessage = New WarehouseGun().AddItemToRun(request)
+            Assert.AreEqual(Codes.TRUCKLOADOK_NEWRUN, reply.ResultCode)
+            Assert.AreEqual(6, reply.IOHQtyCommitted)
+            Dim run As DataRow = TestDatabase.Query("select * from oruns where invoice = 'J00001'").Rows(0)
+            Assert.AreEqual("R1|TRUCK1|CARRIER3|A|Y", String.Join("|", run("run_id"), run("run_carrier1"), run("run_carrier3"), run("check_flag"), run("checked")))
+            Assert.AreEqual(#12/1/2026#, run("run_date"))
+            Assert.AreEqual(1L, TestDatabase.Scalar("select count(*) from oruns where invoice = 'J00001'"))
+            Dim load As DataRow = TestDatabase.Query("select * from x02_truck_load").Rows(0)
+            Assert.AreEqual("R1|J00001|ZZ0001|D1|0123456789CARRIER3|5", String.Join("|", load("run_id"), load("invoice"), load("shipment_serial"), load("debtor"), load("carrier"), load("load_seq")))
+            Assert.AreEqual(Codes.INVNOTFOUND, New WarehouseGun().AddItemToRun(New WarehouseQueryMessage With {.Barcode = "ZZ0001", .Invoice = "J99999", .RunID = "R1"}).ResultCode)
+        End Sub
+
+        <Test()> _
+        Public Sub AddItemToRunOfABarcodeLoadsItOnTheTruck()
+            TestDatabase.Exec("insert into oruns (run_id, invoice, check_flag) values ('R1', 'J00001', 'A')")
+            Dim request As New WarehouseQueryMessage With {.Barcode = "12345601001", .Invoice = "J00001", .RunID = "R1", .IOHQtyCommitted = 4, .login = "ann"}
+            Dim reply As WarehouseQueryMessage = New WarehouseGun().AddItemToRun(request)
+            Assert.AreEqual(Codes.LOADOK, reply.ResultCode)
+            Assert.AreEqual("5|M1|MAT1|12345601001", String.Join("|", reply.IOHQtyCommitted, reply.IOHGeneralProduct, reply.IOHDescription, reply.IOHSerial))
+            Dim load As DataRow = TestDatabase.Query("select * from x02_truck_load").Rows(0)
+            Assert.AreEqual("R1|12345601001|J00001|S12345|A1|M1|MAT1|D1|5|ann", String.Join("|", load("run_id"), load("barcode"), load("invoice"), load("shipment_serial"), load("acode"), load("mcode"), load("material"), load("debtor"), load("load_seq"), load("pack_time")))
+            Assert.AreEqual("TRUCKBAY01", TestDatabase.Scalar("select location from ion_hand where shipment_serial = 'S12345' and year_no = 2026"))
+            Assert.AreEqual("TRUCK", TestDatabase.Scalar("select location from x02_cont_load where barcode = '12345601001'"))
+            Assert.AreEqual("53LO", TestDatabase.Scalar("select order_status from oinvoices where invoice = 'J00001'"))
+            Assert.AreEqual("J00001|D1|40|53LO|ann", String.Join("|", TestDatabase.Query("select invoice, debtor, old_status, new_status, chg_user from ostatus_log").Rows(0).ItemArray))
+            request.Invoice = "J00002"
+            Assert.AreEqual(Codes.SERIALNOTINJOB, New WarehouseGun().AddItemToRun(request).ResultCode)
+        End Sub
+
+        <Test()> _
+        Public Sub AddItemToContainerLoadsTheItemAndWritesTheManifest()
+            TestDatabase.Exec("insert into x02_container values ('C1', 'V1', 'AUSPER', '2026-12-20 00:00:00', 'OPEN', 'PER')")
+            Dim request As New WarehouseQueryMessage With {.Barcode = "12345601001", .Invoice = "J00001", .RunID = "C1", .login = "ann"}
+            Dim reply As WarehouseQueryMessage = New WarehouseGun().AddItemToContainer(request)
+            Assert.AreEqual(Codes.CONLOADOK, reply.ResultCode)
+            Assert.AreEqual("D1|A1|M1|2|1", String.Join("|", reply.Debtor, reply.IOHDescription, reply.IOHLocation, reply.IOHQtyOnHand, reply.IOHQtyCommitted))
+            Dim load As DataRow = TestDatabase.Query("select * from x02_cont_load where barcode = '12345601001'").Rows(0)
+            Assert.AreEqual("C1|ann|1", String.Join("|", load("load_cont"), load("load_who"), load("load_seq")))
+            Assert.AreEqual(Today, load("load_date"))
+            Dim manifest As DataRow = TestDatabase.Query("select * from x02_manifest").Rows(0)
+            Assert.AreEqual("J00001|C1|V1|PER", String.Join("|", manifest("invoice"), manifest("pre_ship"), manifest("vessel"), manifest("destination")))
+            Assert.AreEqual("LOADING", TestDatabase.Scalar("select status from x02_container where container = 'C1'"))
+            Assert.AreEqual(Codes.ITEMALREADYLOADED, New WarehouseGun().AddItemToContainer(request).ResultCode)
+        End Sub
+
+        <Test()> _
+        Public Sub AddItemToContainerChecksTheStoreOfTheDestination()
+            TestDatabase.Exec("insert into x02_container values ('C1', 'V1', 'AUSPER', '2026-12-20 00:00:00', 'OPEN', 'PER')")
+            TestDatabase.Exec("update oinvoices set store = 'F'")
+            Dim request As New WarehouseQueryMessage With {.Barcode = "12345601001", .Invoice = "J00001", .RunID = "C1", .login = "ann"}
+            Assert.AreEqual(Codes.INVSTOREINVALID, New WarehouseGun().AddItemToContainer(request).ResultCode)
+            request.ctrOverridePerthDebtor = True
+            Assert.AreEqual(Codes.CONLOADOK, New WarehouseGun().AddItemToContainer(request).ResultCode)
+        End Sub
+
     End Class
 
 End Namespace
