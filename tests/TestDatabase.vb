@@ -7,11 +7,8 @@ Namespace Tests
     ''' <summary>The test database: made once from the shipped schema, emptied before each test.</summary>
     Public Module TestDatabase
 
-        Public ReadOnly Property FilePath As String
-            Get
-                Return ConfigurationManager.ConnectionStrings("DefaultIFX").ConnectionString.Split("="c)(1)
-            End Get
-        End Property
+        ''' <summary>The database file the tests use: the test configuration's, or the started host's.</summary>
+        Public Property FilePath As String = ConfigurationManager.ConnectionStrings("DefaultIFX").ConnectionString.Split("="c)(1)
 
         Public Sub Create()
             If File.Exists(FilePath) Then File.Delete(FilePath)

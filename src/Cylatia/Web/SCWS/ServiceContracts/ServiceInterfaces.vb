@@ -5,7 +5,8 @@ Namespace Cylatia.Web.SCWS.ServiceContracts
 
     ''' <summary>
     ''' The service contracts. Each web method is declared here once; the ASMX host exposes the
-    ''' class method that implements it.
+    ''' class method that implements it. A Bare operation's request element is named after its
+    ''' parameter here, so the names differ within a service.
     ''' </summary>
     <WebServiceBinding(ConformsTo:=WsiProfiles.BasicProfile1_1, EmitConformanceClaims:=True)> _
     Public Interface IShipments
@@ -38,15 +39,15 @@ Namespace Cylatia.Web.SCWS.ServiceContracts
     <WebServiceBinding(ConformsTo:=WsiProfiles.BasicProfile1_1, EmitConformanceClaims:=True)> _
     Public Interface IRetailers
         <WebMethod(), SoapDocumentMethod(ParameterStyle:=SoapParameterStyle.Bare)> _
-        Function GetRetailersByLongLat(ByVal RetailerListRequest As RetailerListRequest) As RetailerListResponse
+        Function GetRetailersByLongLat(ByVal GetRetailersByLongLatRequest As RetailerListRequest) As RetailerListResponse
         <WebMethod(), SoapDocumentMethod(ParameterStyle:=SoapParameterStyle.Bare)> _
-        Function GetRetailersByPostCode(ByVal RetailerListRequest As RetailerListRequest) As RetailerListResponse
+        Function GetRetailersByPostCode(ByVal GetRetailersByPostCodeRequest As RetailerListRequest) As RetailerListResponse
         <WebMethod(), SoapDocumentMethod(ParameterStyle:=SoapParameterStyle.Bare)> _
-        Function GetRetailersByPriceBook(ByVal RetailerListRequest As RetailerListRequest) As RetailerListResponse
+        Function GetRetailersByPriceBook(ByVal GetRetailersByPriceBookRequest As RetailerListRequest) As RetailerListResponse
         <WebMethod(), SoapDocumentMethod(ParameterStyle:=SoapParameterStyle.Bare)> _
-        Function GetRetailersByState(ByVal RetailerListRequest As RetailerListRequest) As RetailerListResponse
+        Function GetRetailersByState(ByVal GetRetailersByStateRequest As RetailerListRequest) As RetailerListResponse
         <WebMethod(), SoapDocumentMethod(ParameterStyle:=SoapParameterStyle.Bare)> _
-        Function GetRetailersPriceBooks(ByVal RetailerListRequest As RetailerListRequest) As RetailerListResponse
+        Function GetRetailersPriceBooks(ByVal GetRetailersPriceBooksRequest As RetailerListRequest) As RetailerListResponse
     End Interface
 
     <WebServiceBinding(ConformsTo:=WsiProfiles.BasicProfile1_1, EmitConformanceClaims:=True)> _
@@ -101,8 +102,9 @@ Namespace Cylatia.Web.SCWS.ServiceContracts
         Function GetByCredtr(ByVal FabricDataRequest As FabricDataRequest) As FabricDataResponse
         <WebMethod()> Sub AddRollMove(ByVal lvRollMove As DataTypes.MobileRollMove)
         <WebMethod()> Function ExistsOjsched(ByVal lvInvoice As String) As Boolean
-        <WebMethod(MessageName:="GetFabric")> Function GetFabric(ByVal lvProductCode As String) As DataTypes.FabricData
-        <WebMethod(MessageName:="GetFabricByNameAndColour")> Function GetFabric(ByVal lvName As String, ByVal lvColour As String) As DataTypes.FabricData
+        <WebMethod()> Function GetFabric(ByVal lvProductCode As String) As DataTypes.FabricData
+        ' Not a web method: an operation name is offered once.
+        Function GetFabric(ByVal lvName As String, ByVal lvColour As String) As DataTypes.FabricData
         <WebMethod()> Function GetNextIBatchNo() As String
         <WebMethod()> Function GetRollMaster(ByVal lvRollCode As String) As DataTypes.MobileRollMaster
         <WebMethod()> Function GetRollMoves(ByVal lvRollCode As String) As DataTypes.MobileRollMove
@@ -113,9 +115,9 @@ Namespace Cylatia.Web.SCWS.ServiceContracts
     <WebServiceBinding(ConformsTo:=WsiProfiles.BasicProfile1_1, EmitConformanceClaims:=True)> _
     Public Interface IShippingLabel
         <WebMethod(), SoapDocumentMethod(ParameterStyle:=SoapParameterStyle.Bare)> _
-        Function GetByRef(ByVal ShippingLabelRequest As ShippLabelRequest) As ShippLabelResponse
+        Function GetByRef(ByVal GetByRefRequest As ShippLabelRequest) As ShippLabelResponse
         <WebMethod(), SoapDocumentMethod(ParameterStyle:=SoapParameterStyle.Bare)> _
-        Function GetFullLabelByRef(ByVal ShippingLabelRequest As ShippLabelRequest) As ShippLabelResponse
+        Function GetFullLabelByRef(ByVal GetFullLabelByRefRequest As ShippLabelRequest) As ShippLabelResponse
     End Interface
 
     <WebServiceBinding(ConformsTo:=WsiProfiles.BasicProfile1_1, EmitConformanceClaims:=True)> _

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" Class="Cylatia.Web.SCWS.ServiceImplementation.Warranty" %>
