@@ -165,6 +165,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
             End Try
         End Function
 
+        <WebMethod()> _
         Public Function AddStatusLog(ByVal AddStatusLogRequest As ServiceContracts.ShipmentRequest) As DataTypes.DBResponse
             If cLoginCheck.RemoteLabelSvcCheck(AddStatusLogRequest.LoginToken) = False Then
                 Throw New System.Security.SecurityException("Login/Password Invalid")

@@ -29,6 +29,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
             cLoginCheck = New CheckLogin
         End Sub
 
+        <WebMethod()> _
         Public Function GetCustSoldInfoByRef(ByVal lvShippingEndCustDelInfoRequest As ShippingEndCustInfoRequest) As ShippingEndCustInfoResponse
 
             Dim lvcommand As SqlClient.SqlCommand
