@@ -24,7 +24,18 @@ Namespace Tests
                 Assert.AreEqual(2, CInt(ds.Tables(0).Rows(1)("pack_qty")))
                 Assert.AreEqual("Chair", dal.Dlookup(config, "description", "oproduct", "product = 'P2'"))
                 Assert.AreEqual("Sofa", dal.Dlookup(config, "description", "oproduct", "product = 'P1'"))
+                Assert.AreEqual("", dal.Dmax(config, "pack_qty", "oproduct", "product = 'NONE'"))
             Next
+        End Sub
+
+        <Test()> _
+        Public Sub TheConnectionIsReleasedAfterEachStatementAndItsOpenErrorsReachTheCaller()
+            Dim pooled As New ConfigSettings(DataProviderType.Sql, ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString & ";Max Pool Size=1;Connect Timeout=3")
+            Assert.AreEqual("Chair", New DAL().Dlookup(pooled, "description", "oproduct", "product = 'P2'"))
+            Assert.Catch(Sub() Call New DAL().ExecuteNonQuery(pooled, "insert into no_such_table values (1)"))
+            Assert.AreEqual("Sofa", New DAL().Dlookup(pooled, "description", "oproduct", "product = 'P1'"))
+            Dim closed As New ConfigSettings(DataProviderType.Sql, "Data Source=127.0.0.1,1;User ID=test;Password=test;Encrypt=False;Connect Timeout=3")
+            Assert.Throws(Of SqlClient.SqlException)(Sub() Call New DAL().Dlookup(closed, "description", "oproduct", "product = 'P1'"))
         End Sub
 
     End Class

@@ -68,7 +68,7 @@ Namespace Tests
             TestDatabase.Exec("insert into oinvoices (invoice, debtor, reference) values ('500', 'D1', 'REF500')")
             TestDatabase.Exec("insert into debtors (debtor, postcode) values ('D1', 'PC1')")
             TestDatabase.Exec("insert into onotes values ('500', 'INVOICE', 'ADDRESS', @p1)", "JANE DOE".PadRight(180))
-            StringAssert.Contains("<CustRef>REF500</CustRef>", CallService("ShippingEndCustInfo", "http://Cylatia.Web.SCWS.ServiceContracts/2007/02", "GetEndCustByShippingRef", "<GetByShippingRefRequest <ns>><ShippingRef>S100</ShippingRef></GetByShippingRefRequest>"))
+            StringAssert.Contains("<CustRef>REF500</CustRef>", CallService("ShippingEndCustInfo", "http://Cylatia.Web.SCWS.ServiceContracts/2007/02", "GetEndCustByShippingRef", "<GetByShippingRefRequest <ns>>" & Label & "<ShippingRef>S100</ShippingRef></GetByShippingRefRequest>"))
         End Sub
 
         <Test()> _

@@ -52,8 +52,7 @@ Namespace Tests
                 found.Add(Describe(f))
             Next
             CollectionAssert.AreEquivalent(New String() { _
-                "VELVET RED|ZX100|VELVET|RED|LUX|POLY|Lea|||", _
-                "|||||WOVEN|CL1|DRY|COTTON(60%) |POLY(30%) SILK(10%) ", _
+                "VELVET RED|ZX100|VELVET|RED|LUX|WOVEN|CL1|DRY|COTTON(60%) |POLY(30%) SILK(10%) ", _
                 "SUEDE BLUE|ZY200|SUEDE|BLUE|ECO|KNIT|CL2|WET||WOOL(100%) "}, found)
         End Sub
 

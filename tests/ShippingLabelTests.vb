@@ -7,7 +7,7 @@ Namespace Tests
     <TestFixture()> _
     Public Class ShippingLabelTests
 
-        Private Shared ReadOnly Note As String = "JANE DOE".PadRight(50) & "1 MAIN ST".PadRight(50) & "SUBURB".PadRight(49) & "CITY".PadRight(30)
+        Private Shared ReadOnly Note As String = "JANE DOE".PadRight(50) & "1 MAIN ST".PadRight(50) & "SUBURB".PadRight(50) & "CITY".PadRight(30)
 
         Private Shared Function Request(ByVal login As String, ByVal password As String, Optional ByVal shippingRef As String = "S1") As ShippLabelRequest
             Return New ShippLabelRequest With {.ShippingRef = shippingRef, .LoginToken = New LoginToken With {.Login = login, .Password = password}}

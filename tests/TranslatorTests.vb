@@ -24,7 +24,7 @@ Namespace Tests
             Dim x02Fabric As x02_fabric = New TranslateBetweenFabricDataAndx02_fabric().TranslateFabricDataTox02_fabric(fabric)
             Assert.AreEqual("RED|VELVET|ZX1|R|M|F|B|P|C", String.Join("|", x02Fabric.colour, x02Fabric.name, x02Fabric.product, x02Fabric.range, x02Fabric.material, x02Fabric.comp1, x02Fabric.comp3, x02Fabric.comp5, x02Fabric.comp4))
             fabric = New TranslateBetweenFabricDataAndx02_fabric().Translatex02_fabricToFabricData(x02Fabric)
-            Assert.AreEqual("RED|VELVET|ZX1|R|M|F|B|P|", String.Join("|", fabric.CoverColour, fabric.CoverName, fabric.CoverCode, fabric.Range, fabric.Material, fabric.FibreContent, fabric.BaseFibreContent, fabric.PileFibreContent, fabric.CareCode))
+            Assert.AreEqual("RED|VELVET|ZX1|R|M|F|B|P|C", String.Join("|", fabric.CoverColour, fabric.CoverName, fabric.CoverCode, fabric.Range, fabric.Material, fabric.FibreContent, fabric.BaseFibreContent, fabric.PileFibreContent, fabric.CareCode))
 
             Dim token As New LoginToken With {.Login = "L", .Password = "P", .Ip_address = "I", .Host_name = "H", .Public_key = "K"}
             token = New TranslateBetweenLoginTokenAndweb_login_token_log().Translateweb_login_token_logToLoginToken(New TranslateBetweenLoginTokenAndweb_login_token_log().TranslateLoginTokenToweb_login_token_log(token))

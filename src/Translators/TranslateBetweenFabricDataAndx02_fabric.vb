@@ -33,7 +33,7 @@ Namespace Translators
 
         Public Function Translatex02_fabricToFabricData(ByVal from As x02_fabric) As FabricData
 
-            ' Only the eight fields assigned below are set. Every other FabricData field keeps its
+            ' Only the nine fields assigned below are set. Every other FabricData field keeps its
             ' constructor default.
             Dim actualTo As New FabricData
             actualTo.CoverColour = from.colour
@@ -44,6 +44,7 @@ Namespace Translators
             actualTo.FibreContent = from.comp1
             actualTo.BaseFibreContent = from.comp3
             actualTo.PileFibreContent = from.comp5
+            actualTo.CareCode = from.comp4
 
             Return actualTo
 

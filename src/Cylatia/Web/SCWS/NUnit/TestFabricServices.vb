@@ -36,7 +36,8 @@ Public Class TestFabricServices
         lcRequest.ShippingRef = ""
 
         lcResponse = cFabricData.GetByCredtr(lcRequest)
-        Assert.IsNotNull(lcResponse, lcResponse.FabricData.Count & " - Records Returned")
+        Assert.IsNotNull(lcResponse, "No response")
+        Assert.IsNotNull(lcResponse.FabricData, "No fabric records returned")
 
     End Sub
 
@@ -52,7 +53,8 @@ Public Class TestFabricServices
         lcRequest.ShippingRef = cNZShippingRef
 
         lcResponse = cFabricData.GetByShipRef(lcRequest)
-        Assert.IsNotNull(lcResponse, lcResponse.FabricData.Count & " - Records Returned")
+        Assert.IsNotNull(lcResponse, "No response")
+        Assert.IsNotNull(lcResponse.FabricData, "No fabric records returned")
 
     End Sub
 
@@ -68,7 +70,8 @@ Public Class TestFabricServices
         lcRequest.ShippingRef = cAUSShippingRef
 
         lcResponse = cFabricData.GetByShipRef(lcRequest)
-        Assert.IsNotNull(lcResponse, lcResponse.FabricData.Count & " - Records Returned")
+        Assert.IsNotNull(lcResponse, "No response")
+        Assert.IsNotNull(lcResponse.FabricData, "No fabric records returned")
 
     End Sub
 

@@ -39,10 +39,13 @@ Public Class DAL
                 wConnection.Open()
             End If
         Catch ex As SqlException
+            Throw ex
         Catch ex As IfxException
             Throw ex
         Catch ex As OleDbException
+            Throw ex
         Catch ex As Odbc.OdbcException
+            Throw ex
         Catch ex As Exception
             Throw ex
         End Try
@@ -112,12 +115,20 @@ Public Class DAL
         If resulttype = ReturnType.DataReaderType Then
             Return wCommand.ExecuteReader(CommandBehavior.CloseConnection)
         ElseIf resulttype = ReturnType.StringType Then
-            Return wCommand.ExecuteScalar
+            Try
+                Return wCommand.ExecuteScalar
+            Finally
+                wConnection.Close()
+                wCommand.Dispose()
+            End Try
         Else
             Dim da As IDataAdapter = CreateAdapter(config)
             Dim ds As New DataSet
-            da.Fill(ds)
-            wConnection.Close()
+            Try
+                da.Fill(ds)
+            Finally
+                wConnection.Close()
+            End Try
 
             If resulttype = ReturnType.DataSetType Then
                 wCommand.Dispose()
@@ -147,8 +158,11 @@ Public Class DAL
     Private Sub ExecuteNonQuery(ByVal Config As ConfigSettings)
         Connect(Config)
         wCommand.Connection = wConnection
-        wCommand.ExecuteNonQuery()
-        wConnection.Close()
+        Try
+            wCommand.ExecuteNonQuery()
+        Finally
+            wConnection.Close()
+        End Try
 
     End Sub
 
@@ -165,19 +179,19 @@ Public Class DAL
     Public Function Dlookup(ByVal Config As ConfigSettings, ByVal fieldname As String, ByVal table As String, ByVal where As String) As String
         Dim cmdtext As String
         cmdtext = "Select " & fieldname & " from " & table & " where " & where
-        Return CStr(ExecuteQuery(Config, ReturnType.StringType, cmdtext, CommandType.Text))
+        Return CStr(Cylatia.SystemBase.sysFunction.nz(ExecuteQuery(Config, ReturnType.StringType, cmdtext, CommandType.Text), ""))
     End Function
 
     Public Function Dsum(ByVal Config As ConfigSettings, ByVal fieldname As String, ByVal table As String, ByVal where As String) As String
         Dim cmdtext As String
         cmdtext = "Select Sum(" & fieldname & ") from " & table & " where " & where
-        Return CStr(ExecuteQuery(Config, ReturnType.StringType, cmdtext, CommandType.Text))
+        Return CStr(Cylatia.SystemBase.sysFunction.nz(ExecuteQuery(Config, ReturnType.StringType, cmdtext, CommandType.Text), ""))
     End Function
 
     Public Function Dmax(ByVal Config As ConfigSettings, ByVal fieldname As String, ByVal table As String, ByVal where As String) As String
         Dim cmdtext As String
         cmdtext = "Select Max(" & fieldname & ") from " & table & " where " & where
-        Return CStr(ExecuteQuery(Config, ReturnType.StringType, cmdtext, CommandType.Text))
+        Return CStr(Cylatia.SystemBase.sysFunction.nz(ExecuteQuery(Config, ReturnType.StringType, cmdtext, CommandType.Text), ""))
     End Function
 
     Public Function Dcount(ByVal Config As ConfigSettings, ByVal fieldname As String, ByVal table As String, ByVal where As String) As String

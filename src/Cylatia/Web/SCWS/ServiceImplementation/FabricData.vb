@@ -133,9 +133,6 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
 
                                 Dim lvRDRAcc As SqlClient.SqlDataReader = lvCMDAcc.ExecuteReader
                                 If lvRDRAcc.Read Then
-                                    lvFabricDataCollection.Add(lvFabricData)
-                                    lvFabricData = New DataTypes.FabricData
-
                                     lvFabricData.CareCode = Trim(lvRDRAcc.Item("care_label"))
                                     lvFabricData.Material = Trim(lvRDRAcc.Item("type"))
                                     lvFabricData.CareType = Trim(lvRDRAcc.Item("care_type"))
@@ -400,13 +397,13 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
             Dim lvSD As Date = Now
             Dim lvConnStrXX As String
             Dim lvBatchNo As String = ""
+            Dim conn1 As New IfxConnection()
 
 
             Try
 
 
                 lvConnStrXX = System.Configuration.ConfigurationManager.ConnectionStrings("DefaultIFX").ConnectionString
-                Dim conn1 As New IfxConnection()
                 conn1.ConnectionString = lvConnStrXX
                 conn1.Open()
 
@@ -436,6 +433,8 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
             Catch ex As Exception
                 Debug.WriteLine(ex.ToString)
                 Throw
+            Finally
+                conn1.Close()
             End Try
         End Function
 

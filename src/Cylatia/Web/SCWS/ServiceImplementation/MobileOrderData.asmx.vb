@@ -37,6 +37,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
       Dim conn As IfxConnection = New IfxConnection
       conn.ConnectionString = lsConnstring
       conn.Open()
+      Try
 
       Dim lsSQLQuery1 As String
       lsSQLQuery1 = "Select * from olineitems where invoice in (select invoice from oinvoices where order_status >= ? and order_status <= ?) order by invoice, inv_line"
@@ -111,7 +112,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
         ldFEPrice = Cylatia.SystemBase.sysFunction.nz(dr1("fe_price"), "0")            'double
         ldFERate = Cylatia.SystemBase.sysFunction.nz(dr1("fe_rate"), "0")              'double
         ldFEValue = Cylatia.SystemBase.sysFunction.nz(dr1("fe_value"), "0")            'double
-        ldtInvDate = Cylatia.SystemBase.sysFunction.nz(dr1("inv_date"), "0")           'date
+        ldtInvDate = Cylatia.SystemBase.sysFunction.nz(dr1("inv_date"), Date.MinValue) 'date
         lsInvLine = Cylatia.SystemBase.sysFunction.nz(dr1("inv_line"), "0")            'integer
         liInvUnique = Cylatia.SystemBase.sysFunction.nz(dr1("inv_unique"), "0")        'integer
         lsInvoice = Cylatia.SystemBase.sysFunction.nz(dr1("invoice"), "")              'char
@@ -142,7 +143,9 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
 
       dr1.Close()
 
-      conn.Close()
+      Finally
+        conn.Close()
+      End Try
 
       Dim lcMobileOlineitemsCollection As New Cylatia.Web.SCWS.DataTypes.MobileOlineitemsCollection
       Dim lcCollectionTranslator As New Translators.TranslateBetweenMobileOlineitemsCollectionAndOlineitemsCollection

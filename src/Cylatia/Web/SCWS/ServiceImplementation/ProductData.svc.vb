@@ -164,7 +164,7 @@ Public Class ProductData
 
                 For i = 0 To (ResultFromService.Tables(0).Rows.Count - 1)
 
-                    Debug.Print(DateTime.Today.ToLongTimeString & "  - " & CStr(ResultFromService.Tables(0).Rows(i)("Product")))
+                    Debug.Print(DateTime.Today.ToLongTimeString & "  - " & CStr(nz(ResultFromService.Tables(0).Rows(i)("Product"), "")))
 
 
                     rProductData = New Cylatia.Web.SCWS.DataTypes.ProductData
@@ -356,7 +356,7 @@ Public Class ProductData
 
                 For i = 0 To (dsTamworthResult.Tables(0).Rows.Count - 1)
 
-                    Debug.Print(DateTime.Today.ToLongTimeString & "  - " & CStr(dsTamworthResult.Tables(0).Rows(i)("Product")))
+                    Debug.Print(DateTime.Today.ToLongTimeString & "  - " & CStr(nz(dsTamworthResult.Tables(0).Rows(i)("Product"), "")))
 
 
                     rProductData = New Cylatia.Web.SCWS.DataTypes.ProductData

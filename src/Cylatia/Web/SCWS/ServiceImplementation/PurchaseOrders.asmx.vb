@@ -168,16 +168,19 @@ Public Class PurchaseOrders
         End If
 
         Dim sCommand As String
+        Dim l_dbConnection As IBM.Data.Informix.IfxConnection = Nothing
         Try
             Dim iNumRows As Integer
 
             Dim l_sConnectionString As String = System.Configuration.ConfigurationManager.ConnectionStrings("DefaultIFX").ConnectionString
 
-            Dim l_dbConnection As New IBM.Data.Informix.IfxConnection(l_sConnectionString)
+            l_dbConnection = New IBM.Data.Informix.IfxConnection(l_sConnectionString)
             l_dbConnection.Open()
             Dim l_SQLStatement As New IBM.Data.Informix.IfxCommand(sCommand, l_dbConnection)
             l_SQLStatement.CommandTimeout = 90
             iNumRows = l_SQLStatement.ExecuteNonQuery
+            l_Resp.ResponseCode = "0"
+            l_Resp.ResponseDescription = ""
 
 
         Catch ex As IBM.Data.Informix.IfxException
@@ -201,12 +204,14 @@ Public Class PurchaseOrders
 
         Catch ex As Exception
             Diagnostics.Debug.WriteLine(ex.ToString)
-            l_Resp.ResponseCode = ex.HelpLink
+            l_Resp.ResponseCode = If(ex.HelpLink, "-1")
             l_Resp.ResponseDescription = ex.ToString
             If Cylatia.SystemBase.sysBase.HandleException(ex, "Global Policy") Then
                 Throw
             End If
 
+        Finally
+            If l_dbConnection IsNot Nothing Then l_dbConnection.Close()
         End Try
         l_POStatusResponse = New ServiceContracts.POStatusResponse
         l_POStatusResponse.DBResponse = l_Resp

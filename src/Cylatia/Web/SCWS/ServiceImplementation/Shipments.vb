@@ -57,7 +57,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
                 For row = 0 To ds.Tables.Item(0).Rows.Count - 1
                     shipment = New DataTypes.Shipment
                     shipment.ShippingRef = nz(ds.Tables.Item(0).Rows(row).Item("shipping_ref"), "")
-                    shipment.ShipmentDate = CStr(CDate(nz(ds.Tables.Item(0).Rows(row).Item("shipment_date"), "")))
+                    shipment.ShipmentDate = If(IsDBNull(ds.Tables.Item(0).Rows(row).Item("shipment_date")), "", CStr(CDate(ds.Tables.Item(0).Rows(row).Item("shipment_date"))))
                     shipment.ShipmentStatus = nz(ds.Tables.Item(0).Rows(row).Item("shipment_status"), "")
                     shipment.FreightFwdr = nz(ds.Tables.Item(0).Rows(row).Item("freight_fwd"), "")
                     shipment.Destination = nz(ds.Tables.Item(0).Rows(row).Item("eta_port"), "")
@@ -137,7 +137,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
                 For row = 0 To ds.Tables.Item(0).Rows.Count - 1
                     shipment = New DataTypes.Shipment
                     shipment.ShippingRef = nz(ds.Tables.Item(0).Rows(row).Item("shipping_ref"), "")
-                    shipment.ShipmentDate = CStr(CDate(nz(ds.Tables.Item(0).Rows(row).Item("shipment_date"), "")))
+                    shipment.ShipmentDate = If(IsDBNull(ds.Tables.Item(0).Rows(row).Item("shipment_date")), "", CStr(CDate(ds.Tables.Item(0).Rows(row).Item("shipment_date"))))
                     shipment.ShipmentStatus = nz(ds.Tables.Item(0).Rows(row).Item("shipment_status"), "")
                     shipment.FreightFwdr = nz(ds.Tables.Item(0).Rows(row).Item("freight_fwd"), "")
                     shipment.Destination = nz(ds.Tables.Item(0).Rows(row).Item("eta_port"), "")
@@ -193,7 +193,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
                 sSQLStatus = "Insert into root.shp_status_log " &
                              "(this_id, shipping_ref, credtr, old_status, new_status, chg_date, chg_user, chg_time, document) " &
                              "VALUES (0, ?, ?, ?, ?, '" &
-                                      Format(Today, "MM/dd/yy") & "', 'label', '" & Format(Now, "hh:mm") & "', ?)"
+                                      Format(Today, "MM/dd/yy") & "', 'label', '" & Format(Now, "HH:mm") & "', ?)"
                 ifxCommand = New IfxCommand(sSQLStatus, ifxSQLConnection)
                 ifxCommand.Parameters.Add(New IfxParameter("shipping_ref", If(AddStatusLogRequest.ShippingRef, "")))
                 ifxCommand.Parameters.Add(New IfxParameter("credtr", If(AddStatusLogRequest.Credtr, "")))
@@ -202,6 +202,8 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
                 ifxCommand.Parameters.Add(New IfxParameter("document", If(AddStatusLogRequest.xDocument, "")))
                 ifxCommand.CommandTimeout = 90
                 iResult = ifxCommand.ExecuteNonQuery()
+                responseStatus.ResponseCode = "0"
+                responseStatus.ResponseDescription = ""
 
             Catch ex As IfxException
                 Debug.WriteLine(sSQLStatus & vbCrLf & ex.ToString)
@@ -224,7 +226,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
                 End If
             Catch ex As Exception
                 Debug.WriteLine(ex.ToString)
-                responseStatus.ResponseCode = ex.HelpLink
+                responseStatus.ResponseCode = If(ex.HelpLink, "-1")
                 responseStatus.ResponseDescription = ex.ToString
                 If sysBase.HandleException(ex, "Global Policy") = True Then
                     Throw
@@ -258,7 +260,12 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
     Public Class ShippingEndCustInfo
         Implements ServiceContracts.IShippingEndCustInfo
 
+        Private cLoginCheck As New CheckLogin
+
         Public Function GetEndCustByShippingRef(ByVal lvGetByShippingRefRequest As ServiceContracts.ShippingEndCustInfoRequest) As ServiceContracts.ShippingEndCustInfoResponse Implements ServiceContracts.IShippingEndCustInfo.GetEndCustByShippingRef
+            If cLoginCheck.RemoteLabelSvcCheck(lvGetByShippingRefRequest.LoginToken) = False Then
+                Throw New System.Security.SecurityException("Login/Password Invalid")
+            End If
             Dim iRequest As ServiceContracts.ShippingEndCustInfoRequest = lvGetByShippingRefRequest
 
             Dim iData As DataTypes.ShippingEndCustDeliveryInfo = Nothing
@@ -324,7 +331,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
                         iData.CustName = CStr(dsDelivery.Tables(0).Rows(0).Item("note1")).Substring(0, 50)
                         iData.Address1 = CStr(dsDelivery.Tables(0).Rows(0).Item("note1")).Substring(50, 40)
                         iData.Address2 = CStr(dsDelivery.Tables(0).Rows(0).Item("note1")).Substring(100, 30)
-                        iData.Address3 = CStr(dsDelivery.Tables(0).Rows(0).Item("note1")).Substring(149, 30)
+                        iData.Address3 = CStr(dsDelivery.Tables(0).Rows(0).Item("note1")).Substring(150, 30)
                         iData.CustRef = nz(dsDelivery.Tables(0).Rows(0).Item("reference"), "")
                         iData.InvoiceNo = nz(dsDelivery.Tables(0).Rows(0).Item("account"), "")
                         iData.Area = nz(dsDelivery.Tables(0).Rows(0).Item("town"), "")
@@ -352,7 +359,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
                 Return iResponse
 
             Catch ex As Exception
-                iResponse.DBResponse.ResponseCode = 0
+                iResponse.DBResponse.ResponseCode = "-1"
                 iResponse.DBResponse.ResponseDescription = ex.ToString & " / " & sSQL
                 Return iResponse
             Finally

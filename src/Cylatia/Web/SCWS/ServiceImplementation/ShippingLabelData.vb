@@ -134,7 +134,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
                             lvShippingEndCustdeliveryInfo.CustName = Left(lvdataset.Tables(0).Rows(0).Item("note1"), 50)
                             lvShippingEndCustdeliveryInfo.Address1 = Mid(lvdataset.Tables(0).Rows(0).Item("note1"), 51, 50)
                             lvShippingEndCustdeliveryInfo.Address2 = Mid(lvdataset.Tables(0).Rows(0).Item("note1"), 101, 50)
-                            lvShippingEndCustdeliveryInfo.Address3 = Mid(lvdataset.Tables(0).Rows(0).Item("note1"), 149, 50)
+                            lvShippingEndCustdeliveryInfo.Address3 = Mid(lvdataset.Tables(0).Rows(0).Item("note1"), 151, 50)
                             lvShippingEndCustdeliveryInfo.CustRef = sysFunction.nz(lvdataset.Tables(0).Rows(0).Item("reference"), "")
                             lvShippingEndCustdeliveryInfo.InvoiceNo = sysFunction.nz(lvdataset.Tables(0).Rows(0).Item("account"), "")
                             lvShippingEndCustdeliveryInfo.Area = sysFunction.nz(lvdataset.Tables(0).Rows(0).Item("town"), "")
@@ -174,7 +174,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
                 End If
 
             Catch ex As Exception
-                lvShippingEndCustDelInfoResponse.DBResponse.ResponseCode = 0
+                lvShippingEndCustDelInfoResponse.DBResponse.ResponseCode = "-1"
                 lvShippingEndCustDelInfoResponse.DBResponse.ResponseDescription = ex.ToString & " / " & lvstring
                 Return lvShippingEndCustDelInfoResponse
             Finally
@@ -480,7 +480,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
 
             Catch ex As Exception
 
-                lvShippingLabelResponse.DBResponse.ResponseCode = 0
+                lvShippingLabelResponse.DBResponse.ResponseCode = "-1"
                 lvShippingLabelResponse.DBResponse.ResponseDescription = ex.ToString & " / " & lvstring
                 Return lvShippingLabelResponse
             Finally
@@ -743,7 +743,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
                                     lvShippingLabel.CustName = Left(lvdataset1.Tables(0).Rows(0).Item("note1"), 50)
                                     lvShippingLabel.Address1 = Mid(lvdataset1.Tables(0).Rows(0).Item("note1"), 51, 50)
                                     lvShippingLabel.Address2 = Mid(lvdataset1.Tables(0).Rows(0).Item("note1"), 101, 50)
-                                    lvShippingLabel.Address3 = Mid(lvdataset1.Tables(0).Rows(0).Item("note1"), 150, 50)
+                                    lvShippingLabel.Address3 = Mid(lvdataset1.Tables(0).Rows(0).Item("note1"), 151, 50)
                                     lvShippingLabel.CustRef = sysFunction.nz(lvdataset1.Tables(0).Rows(0).Item("reference"), "")
                                     lvShippingLabel.InvoiceNo = sysFunction.nz(lvdataset1.Tables(0).Rows(0).Item("account"), "")
                                     lvShippingLabel.Area = sysFunction.nz(lvdataset1.Tables(0).Rows(0).Item("town"), "")
@@ -887,7 +887,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
 
             Catch ex As Exception
 
-                lvShippingLabelResponse.DBResponse.ResponseCode = 0
+                lvShippingLabelResponse.DBResponse.ResponseCode = "-1"
                 lvShippingLabelResponse.DBResponse.ResponseDescription = ex.ToString & " / " & lvstring
                 Return lvShippingLabelResponse
             Finally
