@@ -53,6 +53,16 @@ Namespace Tests
             request.whAction = WarehouseQueryMessage.warehouseAction.LOCNCHANGE
             reply = New WarehouseGun().QuerySerial(request)
             Assert.AreEqual("L|A5|Chair|1|WH02 BAY02", String.Join("|", reply.whItem, reply.IOHItemProduct, reply.IOHDescription, reply.IOHQtyOnHand, reply.IOHLocation))
+            ' a barcode renamed to its job, and a barcode whose item is not on hand
+            TestDatabase.Exec("insert into olineitems (invoice, shipment_serial) values ('J00001', '777777')")
+            TestDatabase.Exec("insert into x02_cont_load (barcode, invoice, acode) values ('J0000101001', 'S12345', 'A1'), ('88888801001', 'S88888', 'A1')")
+            request = Message("77777701001")
+            request.whAction = WarehouseQueryMessage.warehouseAction.LOCNCHANGE
+            reply = New WarehouseGun().QuerySerial(request)
+            Assert.AreEqual("QUERYOK|S12345|3|WH01 BAY01", String.Join("|", reply.ResultCode, reply.IOHSerial, reply.IOHQtyOnHand, reply.IOHLocation))
+            request = Message("88888801001")
+            request.whAction = WarehouseQueryMessage.warehouseAction.LOCNCHANGE
+            Assert.AreEqual(Codes.QUERYNOMATCH, New WarehouseGun().QuerySerial(request).ResultCode)
         End Sub
 
         <Test()> _
@@ -84,6 +94,26 @@ Namespace Tests
             Assert.AreEqual(1L, TestDatabase.Scalar("select count(*) from x02_zap_log"))
             Dim move As DataRow = TestDatabase.Query("select * from ion_hand_move").Rows(0)
             Assert.AreEqual("S12345|A1|STKTK|WH01 BAY05|WH01 BAY01|ann", String.Join("|", move("shipment_serial"), move("product"), move("move_type"), move("new_location"), move("old_location"), move("move_user")))
+            ' a serial with several products on hand: the barcode's own product is taken
+            TestDatabase.Exec("insert into ion_hand values ('S12345', 'A2', 2026, 12, 'Sofa seat', 1, 0, 'WH03 BAY03', 'F')")
+            request = Message("12345601002")
+            request.IOHLocation = "BAY06"
+            reply = New WarehouseGun().StockTakeItem(request)
+            Assert.AreEqual("A2|Sofa seat", reply.IOHGeneralProduct & "|" & reply.IOHDescription)
+            Assert.AreEqual("WH03 BAY06", TestDatabase.Scalar("select location from ion_hand where shipment_serial = 'S12345' and product = 'A2' and year_no = 2026"))
+        End Sub
+
+        <Test()> _
+        Public Sub StockTakeItemOfASerialMovesItsOnlyItemOrZapsSeveral()
+            Dim request As WarehouseQueryMessage = Message("S99999")
+            request.IOHLocation = "WH07 "
+            Call New WarehouseGun().StockTakeItem(request)
+            Assert.AreEqual("WH07 BAY02", TestDatabase.Scalar("select location from ion_hand where shipment_serial = 'S99999'"))
+            Assert.AreEqual("S99999", TestDatabase.Scalar("select shipment_serial from ion_hand_move"))
+            TestDatabase.Exec("insert into ion_hand values ('S77777', 'A1', 2026, 12, 'Sofa', 1, 0, 'WH01 BAY01', 'F'), ('S77777', 'A2', 2026, 12, 'Seat', 1, 0, 'WH01 BAY01', 'F')")
+            request = Message("S77777")
+            request.IOHLocation = "WH07 "
+            Assert.AreEqual(Codes.WHMULTIPLETAKE, New WarehouseGun().StockTakeItem(request).ResultCode)
         End Sub
 
         <Test()> _
@@ -95,6 +125,7 @@ Namespace Tests
             request.IOHLocation = "BAY07"
             Dim reply As WarehouseQueryMessage = New WarehouseGun().StockTakeItem(request)
             Assert.AreEqual(Codes.STKMOVED, reply.ResultCode)
+            Assert.AreEqual("A1|Sofa|1", String.Join("|", reply.IOHGeneralProduct, reply.IOHDescription, reply.IOHQtyOnHand))
             Assert.AreEqual("BAY07", TestDatabase.Scalar("select location from x02_zapped where barcode = '12345670001'"))
             Assert.AreEqual("WH01 BAY07|WH01 BAY07", TestDatabase.Scalar("select location from ion_hand where shipment_serial = '123456'") & "|" & reply.IOHOldLocation)
             request = Message("55555501001")
@@ -150,6 +181,9 @@ Namespace Tests
             Assert.AreEqual("TRUCK", TestDatabase.Scalar("select location from x02_cont_load where barcode = '12345601001'"))
             Assert.AreEqual("53LO", TestDatabase.Scalar("select order_status from oinvoices where invoice = 'J00001'"))
             Assert.AreEqual("J00001|D1|40|53LO|ann", String.Join("|", TestDatabase.Query("select invoice, debtor, old_status, new_status, chg_user from ostatus_log").Rows(0).ItemArray))
+            Assert.AreEqual("L", TestDatabase.Scalar("select check_flag from oruns where run_id = 'R1' and invoice = 'J00001'"))
+            Dim admin As WarehouseQueryMessage = New WarehouseGun().AddItemToRun(New WarehouseQueryMessage With {.Barcode = "", .Invoice = "J00001", .RunID = "R1", .IOHQtyCommitted = 5})
+            Assert.AreEqual("ADMINLOADOK|5", admin.ResultCode.ToString & "|" & admin.IOHQtyCommitted)
             request.Invoice = "J00002"
             Assert.AreEqual(Codes.SERIALNOTINJOB, New WarehouseGun().AddItemToRun(request).ResultCode)
         End Sub
@@ -168,6 +202,13 @@ Namespace Tests
             Assert.AreEqual("J00001|C1|V1|PER", String.Join("|", manifest("invoice"), manifest("pre_ship"), manifest("vessel"), manifest("destination")))
             Assert.AreEqual("LOADING", TestDatabase.Scalar("select status from x02_container where container = 'C1'"))
             Assert.AreEqual(Codes.ITEMALREADYLOADED, New WarehouseGun().AddItemToContainer(request).ResultCode)
+            Dim second As New WarehouseQueryMessage With {.Barcode = "12345601002", .Invoice = "J00001", .RunID = "C1", .login = "ann"}
+            Assert.AreEqual(2, New WarehouseGun().AddItemToContainer(second).IOHQtyCommitted)
+            ' unloading one item while the other stays loaded leaves the job on the container
+            request.ctrOverrideAlreadyLoaded = True
+            Assert.AreEqual(Codes.ITEMUNLOADED, New WarehouseGun().AddItemToContainer(request).ResultCode)
+            Assert.AreEqual("|C1", TestDatabase.Scalar("select ifnull(load_cont, '') from x02_cont_load where barcode = '12345601001'") & "|" & TestDatabase.Scalar("select load_cont from x02_cont_load where barcode = '12345601002'"))
+            Assert.AreEqual("40|C1", TestDatabase.Scalar("select order_status from oinvoices where invoice = 'J00001'") & "|" & TestDatabase.Scalar("select pre_ship from x02_manifest"))
         End Sub
 
         <Test()> _

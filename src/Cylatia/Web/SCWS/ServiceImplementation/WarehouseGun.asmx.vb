@@ -210,22 +210,22 @@ Public Class WarehouseGun
                         pWHQM.ResultMessage = "BARCODE NOT FOUND"
                         Return pWHQM
                     End If
+                End If
+                ' we got a hit on a barcode though the serial may not be correct
+                invoice = LocalDataSet.Tables("w_cont_load").Rows(0)("invoice").ToString
+                Dim num_of_items As Integer
+                X_serial = Me.GetLocalTable("select count(*) from ion_hand where shipment_serial = ? and year_no = ? and period = ?", LocalDataSet, "w_count", invoice, Me.iuser_year_no, Me.iuser_period)
+                num_of_items = Integer.Parse(LocalDataSet.Tables("w_count").Rows(0)(0).ToString, Globalization.NumberStyles.AllowDecimalPoint)
+                If num_of_items = 1 Then
+                    X_serial = Me.GetLocalTable("select * from ion_hand where shipment_serial = ? and year_no = ? and period = ?", LocalDataSet, "w_ion_hand", invoice, Me.iuser_year_no, Me.iuser_period)
                 Else
-                    ' we got a hit on a barcode though the serial may not be correct
-                    invoice = LocalDataSet.Tables("w_cont_load").Rows(0)("invoice").ToString
-                    Dim num_of_items As Integer
-                    X_serial = Me.GetLocalTable("select count(*) from ion_hand where shipment_serial = ? and year_no = ? and period = ?", LocalDataSet, "w_count", invoice, Me.iuser_year_no, Me.iuser_period)
-                    num_of_items = Integer.Parse(LocalDataSet.Tables("w_count").Rows(0)(0).ToString, Globalization.NumberStyles.AllowDecimalPoint)
-                    If num_of_items = 1 Then
-                        X_serial = Me.GetLocalTable("select * from ion_hand where shipment_serial = ? and year_no = ? and period = ?", LocalDataSet, "w_ion_hand", invoice, Me.iuser_year_no, Me.iuser_period)
-                    Else
-                        X_serial = Me.GetLocalTable("select * from ion_hand where shipment_serial = ? and product = ? and year_no = ? and period = ?", LocalDataSet, "w_ion_hand", invoice, LocalDataSet.Tables("w_cont_load").Rows(0)("acode"), Me.iuser_year_no, Me.iuser_period)
-                    End If
-                    If X_serial = 0 Then
-                        ' not on hand or not found
-                        pWHQM.ResultCode = WarehouseQueryMessage.warehouseResultcodes.QUERYNOMATCH
-                        pWHQM.ResultMessage = "Item Not Found"
-                    End If
+                    X_serial = Me.GetLocalTable("select * from ion_hand where shipment_serial = ? and product = ? and year_no = ? and period = ?", LocalDataSet, "w_ion_hand", invoice, LocalDataSet.Tables("w_cont_load").Rows(0)("acode"), Me.iuser_year_no, Me.iuser_period)
+                End If
+                If X_serial = 0 Then
+                    ' not on hand or not found
+                    pWHQM.ResultCode = WarehouseQueryMessage.warehouseResultcodes.QUERYNOMATCH
+                    pWHQM.ResultMessage = "Item Not Found"
+                    Return pWHQM
                 End If
                 'see if product can be subject to location change
                 X_serial = Me.GetLocalTable("select * from oproduct where product = ?", LocalDataSet, "w_product", LocalDataSet.Tables("w_cont_load").Rows(0)("acode").ToString)
@@ -584,9 +584,6 @@ Public Class WarehouseGun
                                 'log the x-zap
                                 X02ZapLogAdd(adjusted_serial, newStockTakeLocation, "X ZAP", X_login)
 
-                                stocktakeRequest.IOHGeneralProduct = rowIONHand("product").ToString
-                                stocktakeRequest.IOHDescription = rowIONHand("description").ToString
-                                stocktakeRequest.IOHQtyOnHand = Long.Parse(sysFunction.nz(rowIONHand("qty_on_hand"), "0").ToString, Globalization.NumberStyles.AllowDecimalPoint)
                                 stocktakeRequest.IOHSerial = adjusted_serial
 
                                 ' remove optional barcode
@@ -601,6 +598,9 @@ Public Class WarehouseGun
                                     End If
                                 End If
                                 shipment_serial = GetIONHandForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
+                                stocktakeRequest.IOHGeneralProduct = rowIONHand("product").ToString
+                                stocktakeRequest.IOHDescription = rowIONHand("description").ToString
+                                stocktakeRequest.IOHQtyOnHand = Long.Parse(sysFunction.nz(rowIONHand("qty_on_hand"), "0").ToString, Globalization.NumberStyles.AllowDecimalPoint)
                                 If Left$(rowCLoad("acode").ToString, 1) >= "A" Then
                                     XXlocn = Left$(rowIONHand("location").ToString, 5) & Left$(newStockTakeLocation, 5)
                                 Else
@@ -648,7 +648,7 @@ Public Class WarehouseGun
                             Else
                                 tmpProduct = rowCLoad("acode").ToString
                             End If
-                            shipment_serial = GetIONHandForProductAndSerial(adjusted_serial, tmpProduct, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet)
+                            shipment_serial = GetIONHandForProductAndSerial(adjusted_serial, tmpProduct, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
                             If shipment_serial = 0 Then
                                 X02ZappedAdd(barcode, newStockTakeLocation, "NOONHAND", whStore, X_login)
                                 shipment_serial = Me.UpdateX02ContLoadLocation(barcode, newStockTakeLocation)
@@ -695,9 +695,6 @@ Public Class WarehouseGun
                         shipment_serial = Me.UpdateX02ContLoadLocation(adjusted_serial, newStockTakeLocation)
                         'log the x-zap
                         X02ZapLogAdd(adjusted_serial, newStockTakeLocation, "X ZAP", X_login)
-                        stocktakeRequest.IOHGeneralProduct = rowIONHand("product").ToString
-                        stocktakeRequest.IOHDescription = rowIONHand("description").ToString
-                        stocktakeRequest.IOHQtyOnHand = Long.Parse(sysFunction.nz(rowIONHand("qty_on_hand"), "0").ToString, Globalization.NumberStyles.AllowDecimalPoint)
                         stocktakeRequest.IOHSerial = adjusted_serial
 
                         ' remove optional barcode
@@ -723,7 +720,7 @@ Public Class WarehouseGun
                             Else
                                 tmpProduct = rowCLoad("acode").ToString
                             End If
-                            shipment_serial = GetIONHandForProductAndSerial(adjusted_serial, tmpProduct, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet)
+                            shipment_serial = GetIONHandForProductAndSerial(adjusted_serial, tmpProduct, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
                             If shipment_serial = 0 Then
                                 X02ZapLogAdd(barcode, newStockTakeLocation, "NOONHAND", X_login)
                                 stocktakeRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.NOONHAND2
@@ -732,6 +729,9 @@ Public Class WarehouseGun
                                 Return stocktakeRequest
                             End If
                         End If
+                        stocktakeRequest.IOHGeneralProduct = rowIONHand("product").ToString
+                        stocktakeRequest.IOHDescription = rowIONHand("description").ToString
+                        stocktakeRequest.IOHQtyOnHand = Long.Parse(sysFunction.nz(rowIONHand("qty_on_hand"), "0").ToString, Globalization.NumberStyles.AllowDecimalPoint)
 
                         ' RESET Location so that we can test location
                         ' resolve location if location has changed
@@ -780,7 +780,7 @@ Public Class WarehouseGun
                         Else
                             tmpProduct = rowCLoad("acode").ToString
                         End If
-                        shipment_serial = GetIONHandForProductAndSerial(adjusted_serial, tmpProduct, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet)
+                        shipment_serial = GetIONHandForProductAndSerial(adjusted_serial, tmpProduct, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
                         If shipment_serial = 0 Then
                             Me.X02ZappedAdd(barcode, newStockTakeLocation, "NOONHAND", whStore, X_login)
                             shipment_serial = Me.UpdateX02ContLoadLocation(barcode, newStockTakeLocation)
@@ -801,7 +801,7 @@ Public Class WarehouseGun
                     ' only one item on ion hand 
                     shipment_serial = Me.GetIONHandForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
                 Else
-                    If shipment_serial = 0 Or check_it = 0 Then
+                    If check_it = 0 Then
                         Me.X02ZappedAdd(barcode, newStockTakeLocation, "NOONHAND", whStore, X_login)
                         shipment_serial = Me.UpdateX02ContLoadLocation(barcode, newStockTakeLocation)
                         Me.X02ZapLogAdd(barcode, newStockTakeLocation, "NOONHAND", X_login)
@@ -835,8 +835,8 @@ Public Class WarehouseGun
             shipment_serial = UpdateX02ContLoadLocation(barcode, newStockTakeLocation)
             shipment_serial = X02ZapLogAdd(barcode, newStockTakeLocation, rowIONHand("location").ToString, X_login)
 
-            adjusted_serial = (rowCLoad("invoice").ToString)
-            If rowCLoad("invoice").ToString Is DBNull.Value Then
+            adjusted_serial = sysFunction.nz(rowCLoad("invoice"), adjusted_serial).ToString
+            If rowCLoad("invoice") Is DBNull.Value Then
                 If Mid$(adjusted_serial, 1) > "9" Then
                     'a zero 4 digit barcode
                     adjusted_serial = Left$(adjusted_serial, 7)
@@ -858,7 +858,7 @@ Public Class WarehouseGun
                 Else
                     tmpProduct = rowCLoad("acode").ToString
                 End If
-                shipment_serial = GetIONHandForProductAndSerial(adjusted_serial, tmpProduct, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet)
+                shipment_serial = GetIONHandForProductAndSerial(adjusted_serial, tmpProduct, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
             Else
                 shipment_serial = GetIONHandForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
             End If
@@ -974,7 +974,7 @@ Public Class WarehouseGun
         Return rval
     End Function
 
-    Private Function GetIONHandForProductAndSerial(ByVal serialToFind As String, ByVal productToFind As String, ByVal iYearNo As String, ByVal iPeriod As Long, ByRef destinationDataSet As DataSet) As Long
+    Private Function GetIONHandForProductAndSerial(ByVal serialToFind As String, ByVal productToFind As String, ByVal iYearNo As String, ByVal iPeriod As Long, ByRef destinationDataSet As DataSet, ByRef workingRow As DataRow) As Long
         Dim returnValue As Long
 
         whSQL = "select * from ion_hand where (shipment_serial = @p_shipment_serial and product = @p_product) and year_no = @p_iuser_yearno and period = @p_iuser_period"
@@ -985,7 +985,13 @@ Public Class WarehouseGun
         whCmd.Parameters.AddWithValue("@p_iuser_yearno", iYearNo)
         whCmd.Parameters.AddWithValue("@p_iuser_period", iPeriod)
         whDataAdapter.SelectCommand = whCmd
+        If destinationDataSet.Tables.Contains("w_ion_hand") Then
+            destinationDataSet.Tables.Remove("w_ion_hand")
+        End If
         returnValue = whDataAdapter.Fill(destinationDataSet, "w_ion_hand")
+        If returnValue <> 0 Then
+            workingRow = destinationDataSet.Tables("w_ion_hand").Rows(0)
+        End If
         Return returnValue
     End Function
 
@@ -1279,6 +1285,7 @@ Public Class WarehouseGun
                 whCmd.Parameters.Clear()
                 whCmd.Parameters.AddWithValue("@p_inv", X)
                 whCmd.Parameters.AddWithValue("@p_run", oldinv)
+                whCmd.ExecuteNonQuery()
 
 
                 If Trim(LocalDataSet.Tables("w_oinvoices").Rows(0)("order_status").ToString) < "53LO" Then
@@ -1349,6 +1356,9 @@ Public Class WarehouseGun
                 ' BUT IT STILL MUST HAVE A JOB NUMBER (invoice value) - 
                 '        A) IN CONT_LOAD
                 ' REQUIRES ORDER TO BE ON 02_Manifest & olineitems again blocked on 02_manifest PRE_SHIP
+                ' Nothing is loaded, so the reply carries the empty load row and the sequence as sent.
+                row_run = row_truck_load
+                row_run("load_seq") = whRunRequest.IOHQtyCommitted
 
                 With whRunRequest
                     .IOHQtyCommitted = Long.Parse(row_run("load_seq").ToString, Globalization.NumberStyles.AllowDecimalPoint)
@@ -1563,7 +1573,7 @@ Public Class WarehouseGun
             If lstBoxes = 0 Then
                 whCntnrRequest.IOHQtyCommitted = 1
             Else
-                whCntnrRequest.IOHQtyCommitted = lstBoxes
+                whCntnrRequest.IOHQtyCommitted = lstBoxes + 1
             End If
 
             lstSQLCriteria1 = "update x02_cont_load  set load_date = @p_load_date, " & _
@@ -1617,6 +1627,8 @@ Public Class WarehouseGun
         Dim check_it As Long
         check_it = Me.GetLocalTable("select * from x02_cont_load where invoice = ? and load_cont is not null and load_cont <> 'NEW'", whMyData, "x_cont_load", x_invoice)
         stat_changed = Not (check_it = 0)
+        ' other items of the job are still loaded: the job keeps its container status
+        If stat_changed Then Exit Sub
         ' check whether job is already going through test process by reviewing change in order status - then allocate status accordingly ... 
         Dim row_ostatus As DataRow
         Dim new_status As String
@@ -1665,6 +1677,7 @@ Public Class WarehouseGun
             ReformatSQLandFillParameterCollection(whDataAdapter.SelectCommand, sql, sqlArguments)
             rval = whDataAdapter.Fill(myDataset, destinationTablename)
         Catch ex As Exception
+            Throw
         End Try
         Return rval
     End Function
@@ -1761,6 +1774,7 @@ Public Class WarehouseGun
         Dim container_status As String
 
         Me.initDBConnection()
+        Try
 
         whSQL = "select * " & _
               "from x02_container " & _
@@ -1791,7 +1805,9 @@ Public Class WarehouseGun
             whContainerStatusRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.CONTAINERNOTFOUND
             whContainerStatusRequest.ResultMessage = "Container not found - please set it up!"
         End If
-        whConn.Close()
+        Finally
+            whConn.Close()
+        End Try
 
         Return whContainerStatusRequest
     End Function
@@ -1802,6 +1818,7 @@ Public Class WarehouseGun
         Dim DS As New DataSet
 
         Me.initDBConnection()
+        Try
 
         whRunSpec = IIf(whRunListRequest.RunID <> "", "and oruns.run_id = @p_run_id", "").ToString
 
@@ -1842,7 +1859,9 @@ Public Class WarehouseGun
             whRunListRequest.RunID = ""
         End If
 
-        Me.whConn.Close()
+        Finally
+            Me.whConn.Close()
+        End Try
         Return whRunListRequest
     End Function
 
