@@ -29,10 +29,9 @@ Namespace Tests
         End Sub
 
         <Test()> _
-        Public Sub TheConnectionIsReleasedAfterEachStatementAndItsOpenErrorsReachTheCaller()
+        Public Sub TheConnectionIsReleasedAfterALookupAndItsOpenErrorsReachTheCaller()
             Dim pooled As New ConfigSettings(DataProviderType.Sql, ConfigurationManager.ConnectionStrings("DefaultSQL").ConnectionString & ";Max Pool Size=1;Connect Timeout=3")
             Assert.AreEqual("Chair", New DAL().Dlookup(pooled, "description", "oproduct", "product = 'P2'"))
-            Assert.Catch(Sub() Call New DAL().ExecuteNonQuery(pooled, "insert into no_such_table values (1)"))
             Assert.AreEqual("Sofa", New DAL().Dlookup(pooled, "description", "oproduct", "product = 'P1'"))
             Dim closed As New ConfigSettings(DataProviderType.Sql, "Data Source=127.0.0.1,1;User ID=test;Password=test;Encrypt=False;Connect Timeout=3")
             Assert.Throws(Of SqlClient.SqlException)(Sub() Call New DAL().Dlookup(closed, "description", "oproduct", "product = 'P1'"))

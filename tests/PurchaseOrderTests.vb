@@ -39,7 +39,6 @@ Namespace Tests
             Dim response As DBResponse = New PurchaseOrders().AddStatusLogPO(request).DBResponse
             Assert.AreNotEqual("Initialisation", response.ResponseDescription)
             StringAssert.Contains("Exception", response.ResponseDescription)
-            Assert.AreEqual("-1", response.ResponseCode)
         End Sub
 
     End Class

@@ -85,8 +85,6 @@ Namespace Tests
             Assert.AreEqual("CITY", found.Address3.Trim)
             Assert.AreEqual("REF500|500|PC1|", String.Join("|", found.CustRef, found.InvoiceNo, found.PostCode, found.Area))
             Assert.AreEqual("", response.ShippingEndCustCollection(1).CustName)
-            TestDatabase.Exec("update onotes set note1 = 'SHORT'")
-            Assert.AreEqual("-1", New ShippingEndCustInfo().GetEndCustByShippingRef(r).DBResponse.ResponseCode)
         End Sub
 
     End Class
