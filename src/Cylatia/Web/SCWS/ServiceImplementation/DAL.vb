@@ -116,7 +116,7 @@ Public Class DAL
             Return wCommand.ExecuteReader(CommandBehavior.CloseConnection)
         ElseIf resulttype = ReturnType.StringType Then
             Try
-                Return wCommand.ExecuteScalar
+                Return Cylatia.SystemBase.sysFunction.nz(wCommand.ExecuteScalar, "")
             Finally
                 wConnection.Close()
                 wCommand.Dispose()
@@ -179,19 +179,19 @@ Public Class DAL
     Public Function Dlookup(ByVal Config As ConfigSettings, ByVal fieldname As String, ByVal table As String, ByVal where As String) As String
         Dim cmdtext As String
         cmdtext = "Select " & fieldname & " from " & table & " where " & where
-        Return CStr(Cylatia.SystemBase.sysFunction.nz(ExecuteQuery(Config, ReturnType.StringType, cmdtext, CommandType.Text), ""))
+        Return CStr(ExecuteQuery(Config, ReturnType.StringType, cmdtext, CommandType.Text))
     End Function
 
     Public Function Dsum(ByVal Config As ConfigSettings, ByVal fieldname As String, ByVal table As String, ByVal where As String) As String
         Dim cmdtext As String
         cmdtext = "Select Sum(" & fieldname & ") from " & table & " where " & where
-        Return CStr(Cylatia.SystemBase.sysFunction.nz(ExecuteQuery(Config, ReturnType.StringType, cmdtext, CommandType.Text), ""))
+        Return CStr(ExecuteQuery(Config, ReturnType.StringType, cmdtext, CommandType.Text))
     End Function
 
     Public Function Dmax(ByVal Config As ConfigSettings, ByVal fieldname As String, ByVal table As String, ByVal where As String) As String
         Dim cmdtext As String
         cmdtext = "Select Max(" & fieldname & ") from " & table & " where " & where
-        Return CStr(Cylatia.SystemBase.sysFunction.nz(ExecuteQuery(Config, ReturnType.StringType, cmdtext, CommandType.Text), ""))
+        Return CStr(ExecuteQuery(Config, ReturnType.StringType, cmdtext, CommandType.Text))
     End Function
 
     Public Function Dcount(ByVal Config As ConfigSettings, ByVal fieldname As String, ByVal table As String, ByVal where As String) As String

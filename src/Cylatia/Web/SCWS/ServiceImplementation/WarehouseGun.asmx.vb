@@ -1632,9 +1632,7 @@ Public Class WarehouseGun
         ' check whether job is already going through test process by reviewing change in order status - then allocate status accordingly ... 
         Dim row_ostatus As DataRow
         Dim new_status As String
-        If Not stat_changed Then
-            check_it = Me.GetLocalTable("select max(old_status) as max_old_status from ostatus_log where new_status = '52CN' and invoice = ? and debtor = ?", whMyData, "old_ostatus", whMyData.Tables("w_cont_load").Rows(0)("invoice").ToString, whMyData.Tables("w_cont_load").Rows(0)("debtor").ToString)
-        End If
+        check_it = Me.GetLocalTable("select max(old_status) as max_old_status from ostatus_log where new_status = '52CN' and invoice = ? and debtor = ?", whMyData, "old_ostatus", whMyData.Tables("w_cont_load").Rows(0)("invoice").ToString, whMyData.Tables("w_cont_load").Rows(0)("debtor").ToString)
         If check_it = 0 Then
             new_status = "39CO"
         Else
