@@ -20,16 +20,14 @@ Namespace Translators
         ''' Builds one MobileOlineitems per source item in index order. An empty source gives an
         ''' empty collection.
         ''' </summary>
-        Public Function TranslateOlineietmsCollectionToMobileOlineitemsCollection(ByVal from As OlineitemsCollection) As MobileOlineitemsCollection
+        Public Function TranslateOlineitemsCollectionToMobileOlineitemsCollection(ByVal from As OlineitemsCollection) As MobileOlineitemsCollection
 
             Dim actualTo As New MobileOlineitemsCollection
 
             If from.Count > 0 Then
                 For i As Integer = 0 To from.Count - 1
-                    ' MObileOlineitems names the same type as MobileOlineitems, because Visual
-                    ' Basic names are case-insensitive. Arguments follow the constructor's
-                    ' parameter order.
-                    actualTo.Add(New MObileOlineitems(from(i).cost, from(i).debtor, from(i).inv_line, from(i).invoice, from(i).komment, from(i).product, from(i).qty_ordered))
+                    ' Arguments follow the constructor's parameter order.
+                    actualTo.Add(New MobileOlineitems(from(i).cost, from(i).debtor, from(i).inv_line, from(i).invoice, from(i).komment, from(i).product, from(i).qty_ordered))
                 Next
             End If
 

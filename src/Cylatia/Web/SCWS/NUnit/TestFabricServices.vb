@@ -120,7 +120,7 @@ Public Class TestFabricServices
 
     End Sub
 
-    <Test()> Public Sub TestGetNextRollStkBathcNo()
+    <Test()> Public Sub TestGetNextRollStkBatchNo()
         cFabricData = New Cylatia.Web.SCWS.ServiceImplementation.FabricData
         Dim lcFabricData As New Cylatia.Web.SCWS.DataTypes.FabricData
 

@@ -64,7 +64,7 @@ Public Class TestPurchaseOrders
 
     End Sub
 
-    <Test()> Public Sub AddSatusLog()
+    <Test()> Public Sub AddStatusLog()
 
         cPurchaseOrders = New PurchaseOrders
 

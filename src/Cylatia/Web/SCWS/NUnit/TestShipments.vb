@@ -57,7 +57,7 @@ Public Class TestShipments
 
     End Sub
 
-    <Test()> Public Sub AddSatusLog()
+    <Test()> Public Sub AddStatusLog()
 
         cShipments = New Shipments
 

@@ -181,7 +181,7 @@ Public Class TestWarranty
     ''' <summary>
     ''' Same request shape as TestWarrantyInvalidWarranty: a login only, with no Warranty.
     ''' </summary>
-    <Test()> Public Sub TestWarrantyNoWarrany()
+    <Test()> Public Sub TestWarrantyNoWarranty()
         Try
             cWarranty = New ServiceImplementation.Warranty
             Dim pReq As New WarrantyRequest

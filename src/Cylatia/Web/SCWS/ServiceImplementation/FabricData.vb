@@ -12,7 +12,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
         Implements IFabricData
 
 
-        Public Function GetByShipRef(ByVal lvFarbicRequest As FabricDataRequest) As FabricDataResponse Implements ServiceContracts.IFabricData.GetByShipRef
+        Public Function GetByShipRef(ByVal lvFabricRequest As FabricDataRequest) As FabricDataResponse Implements ServiceContracts.IFabricData.GetByShipRef
             Dim lvSD As Date = Now
             Dim lvConnXX As System.Data.SqlClient.SqlConnection = Nothing
             Dim lvConnAcc As System.Data.SqlClient.SqlConnection = Nothing
@@ -52,7 +52,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
 
 
                 lvCMD = New System.Data.SqlClient.SqlCommand(lvSQLString, lvConnXX)
-                lvCMD.Parameters.AddWithValue("@ShippingRef", "" & lvFarbicRequest.ShippingRef)
+                lvCMD.Parameters.AddWithValue("@ShippingRef", "" & lvFabricRequest.ShippingRef)
                 System.Diagnostics.Debug.Print(lvSQLString)
                 Debug.Print(DateTime.Now.ToString & " Start")
 

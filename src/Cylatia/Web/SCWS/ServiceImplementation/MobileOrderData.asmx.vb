@@ -70,7 +70,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
         Dim ldcost As Double
         Dim lsDebtor As String
         Dim lsDiscGroup As String
-        Dim ldDiscRrate As Double
+        Dim ldDiscRate As Double
         Dim lsDiscType As String
         Dim ldDiscValue As Double
         Dim lsFECode As String
@@ -105,7 +105,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
         ldcost = Cylatia.SystemBase.sysFunction.nz(dr1("cost"), "0")                   'double
         lsDebtor = Cylatia.SystemBase.sysFunction.nz(dr1("debtor"), "")                'char
         lsDiscGroup = Cylatia.SystemBase.sysFunction.nz(dr1("disc_group"), "")         'char
-        ldDiscRrate = Cylatia.SystemBase.sysFunction.nz(dr1("disc_rate"), "0")         'double
+        ldDiscRate = Cylatia.SystemBase.sysFunction.nz(dr1("disc_rate"), "0")         'double
         lsDiscType = Cylatia.SystemBase.sysFunction.nz(dr1("disc_type"), "")           'char
         ldDiscValue = Cylatia.SystemBase.sysFunction.nz(dr1("disc_value"), "0")        'double
         lsFECode = Cylatia.SystemBase.sysFunction.nz(dr1("fe_code"), "")               'char
@@ -134,7 +134,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
         ldVolume = Cylatia.SystemBase.sysFunction.nz(dr1("volume"), "0")               'double
         ldWeight = Cylatia.SystemBase.sysFunction.nz(dr1("weight"), "0")               'double
 
-        lcOlineitemsCollection.Add(New olineitems(ldclaim_rate, lsclaim_type, ldclaim_value, ldcost, lsDebtor, lsDiscGroup, ldDiscRrate, lsDiscType, ldDiscValue, lsFECode, ldFEPrice, ldFERate, ldFEValue, ldtInvDate, lsInvLine, liInvUnique, lsInvoice, lsKomment, lsLocation, ldNormalPrice, lsPack, ldPrice, lsProduct, ldQtyOrdered, ldQtySold, lsShipmentSerial, lsStockCode, ldStockQuantity, lsStore, ldTax, ldTaxRate, 0, ldValue, ldVolume, ldWeight))
+        lcOlineitemsCollection.Add(New olineitems(ldclaim_rate, lsclaim_type, ldclaim_value, ldcost, lsDebtor, lsDiscGroup, ldDiscRate, lsDiscType, ldDiscValue, lsFECode, ldFEPrice, ldFERate, ldFEValue, ldtInvDate, lsInvLine, liInvUnique, lsInvoice, lsKomment, lsLocation, ldNormalPrice, lsPack, ldPrice, lsProduct, ldQtyOrdered, ldQtySold, lsShipmentSerial, lsStockCode, ldStockQuantity, lsStore, ldTax, ldTaxRate, 0, ldValue, ldVolume, ldWeight))
         liCount = liCount + 1
 
 
@@ -149,7 +149,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
 
       Dim lcMobileOlineitemsCollection As New Cylatia.Web.SCWS.DataTypes.MobileOlineitemsCollection
       Dim lcCollectionTranslator As New Translators.TranslateBetweenMobileOlineitemsCollectionAndOlineitemsCollection
-      lcMobileOlineitemsCollection = lcCollectionTranslator.TranslateOlineietmsCollectionToMobileOlineitemsCollection(lcOlineitemsCollection)
+      lcMobileOlineitemsCollection = lcCollectionTranslator.TranslateOlineitemsCollectionToMobileOlineitemsCollection(lcOlineitemsCollection)
 
       lcResponse.MobileOlineitemsCollection = lcMobileOlineitemsCollection
       Debug.WriteLine("3Count = " & lcMobileOlineitemsCollection.Count)

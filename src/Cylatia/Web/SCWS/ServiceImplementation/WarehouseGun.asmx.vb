@@ -30,7 +30,7 @@ Public Class WarehouseGun
     <SoapDocumentMethod(Action:="http://Cylatia.Web.SCWS.ServiceImplementation/2009/01/QuerySerial", ParameterStyle:=SoapParameterStyle.Bare)> _
     Public Function QuerySerial(ByVal pWarehouseQueryMessage As WarehouseQueryMessage) As WarehouseQueryMessage
         If pWarehouseQueryMessage.whAction = WarehouseQueryMessage.warehouseAction.LOCNCHANGE Then
-            Return QuerySerialForLocnCHange(pWarehouseQueryMessage)
+            Return QuerySerialForLocnChange(pWarehouseQueryMessage)
         Else
             Return QuerySerialForGeneral(pWarehouseQueryMessage)
         End If
@@ -166,7 +166,7 @@ Public Class WarehouseGun
         Return pWarehouseQueryMessage
     End Function
 
-    Private Function QuerySerialForLocnCHange(ByVal pWHQM As WarehouseQueryMessage) As WarehouseQueryMessage
+    Private Function QuerySerialForLocnChange(ByVal pWHQM As WarehouseQueryMessage) As WarehouseQueryMessage
 
         Dim LocalDataSet As New DataSet
         Dim X_serial As Long
