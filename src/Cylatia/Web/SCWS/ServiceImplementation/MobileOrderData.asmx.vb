@@ -47,19 +47,19 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
       lcCmd.CommandTimeout = 90
       Dim dr1 As IfxDataReader = lcCmd.ExecuteReader()
 
-      Dim lsPreviousInvoice As String
+      Dim lsFields As String
       Dim liCount As Integer
 
-      lsPreviousInvoice = ""
+      lsFields = ""
       liCount = 0
 
       Debug.WriteLine(Now.ToString & " - " & liCount)
 
       Do While dr1.Read()
 
-        If lsPreviousInvoice = "" Then
+        If lsFields = "" Then
           For i As Integer = 0 To dr1.FieldCount - 1
-            lsPreviousInvoice = lsPreviousInvoice & dr1.GetName(i) & ":" & dr1(i).ToString & " - " & dr1.GetDataTypeName(i) & vbCrLf
+            lsFields = lsFields & dr1.GetName(i) & ":" & dr1(i).ToString & " - " & dr1.GetDataTypeName(i) & vbCrLf
           Next
         End If
 
@@ -78,7 +78,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
         Dim ldFERate As Double
         Dim ldFEValue As Double
         Dim ldtInvDate As Date
-        Dim lsInvLine As Integer
+        Dim liInvLine As Integer
         Dim liInvUnique As Integer
         Dim lsInvoice As String
         Dim lsKomment As String
@@ -113,7 +113,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
         ldFERate = Cylatia.SystemBase.sysFunction.nz(dr1("fe_rate"), "0")              'double
         ldFEValue = Cylatia.SystemBase.sysFunction.nz(dr1("fe_value"), "0")            'double
         ldtInvDate = Cylatia.SystemBase.sysFunction.nz(dr1("inv_date"), Date.MinValue) 'date
-        lsInvLine = Cylatia.SystemBase.sysFunction.nz(dr1("inv_line"), "0")            'integer
+        liInvLine = Cylatia.SystemBase.sysFunction.nz(dr1("inv_line"), "0")            'integer
         liInvUnique = Cylatia.SystemBase.sysFunction.nz(dr1("inv_unique"), "0")        'integer
         lsInvoice = Cylatia.SystemBase.sysFunction.nz(dr1("invoice"), "")              'char
         lsKomment = Cylatia.SystemBase.sysFunction.nz(dr1("komment"), "")              'char
@@ -134,7 +134,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
         ldVolume = Cylatia.SystemBase.sysFunction.nz(dr1("volume"), "0")               'double
         ldWeight = Cylatia.SystemBase.sysFunction.nz(dr1("weight"), "0")               'double
 
-        lcOlineitemsCollection.Add(New olineitems(ldclaim_rate, lsclaim_type, ldclaim_value, ldcost, lsDebtor, lsDiscGroup, ldDiscRate, lsDiscType, ldDiscValue, lsFECode, ldFEPrice, ldFERate, ldFEValue, ldtInvDate, lsInvLine, liInvUnique, lsInvoice, lsKomment, lsLocation, ldNormalPrice, lsPack, ldPrice, lsProduct, ldQtyOrdered, ldQtySold, lsShipmentSerial, lsStockCode, ldStockQuantity, lsStore, ldTax, ldTaxRate, 0, ldValue, ldVolume, ldWeight))
+        lcOlineitemsCollection.Add(New olineitems(ldclaim_rate, lsclaim_type, ldclaim_value, ldcost, lsDebtor, lsDiscGroup, ldDiscRate, lsDiscType, ldDiscValue, lsFECode, ldFEPrice, ldFERate, ldFEValue, ldtInvDate, liInvLine, liInvUnique, lsInvoice, lsKomment, lsLocation, ldNormalPrice, lsPack, ldPrice, lsProduct, ldQtyOrdered, ldQtySold, lsShipmentSerial, lsStockCode, ldStockQuantity, lsStore, ldTax, ldTaxRate, 0, ldValue, ldVolume, ldWeight))
         liCount = liCount + 1
 
 

@@ -43,11 +43,11 @@ Public Class PurchaseOrders
             sqlComm.Parameters.Add(New IBM.Data.Informix.IfxParameter("order_no", If(GetOneRequest.OrderNo, "")))
             Debug.Print(strSqlCmd)
             Debug.Print(Now.ToString + " Start")
-            Dim myCommand As New IBM.Data.Informix.IfxDataAdapter(sqlComm)
+            Dim myAdapter As New IBM.Data.Informix.IfxDataAdapter(sqlComm)
             Dim ds As New System.Data.DataSet()
             sqlComm.CommandTimeout = 0 ' no timeout '
 
-            myCommand.Fill(ds, "Product")
+            myAdapter.Fill(ds, "Product")
             Debug.Print(Now.ToString + " end - " + ds.Tables(0).Rows.Count.ToString)
 
             If ds.Tables(0).Rows.Count > 0 Then Debug.Print(ds.Tables(0).Rows(0).ToString)
@@ -61,7 +61,7 @@ Public Class PurchaseOrders
             Next
 
 
-            myCommand.Dispose()
+            myAdapter.Dispose()
             sqlComm.Dispose()
             myConnection.Close()
 
@@ -115,11 +115,11 @@ Public Class PurchaseOrders
             Dim sqlComm As New IBM.Data.Informix.IfxCommand(strSqlCmd, myConnection)
             Debug.Print(strSqlCmd)
             Debug.Print(Now.ToString + " Start")
-            Dim myCommand As New IBM.Data.Informix.IfxDataAdapter(sqlComm)
+            Dim myAdapter As New IBM.Data.Informix.IfxDataAdapter(sqlComm)
             Dim ds As New System.Data.DataSet()
             sqlComm.CommandTimeout = 0 ' no timeout '
 
-            myCommand.Fill(ds, "Product")
+            myAdapter.Fill(ds, "Product")
             Debug.Print(Now.ToString + " end - " + ds.Tables(0).Rows.Count.ToString)
 
             If ds.Tables(0).Rows.Count > 0 Then Debug.Print(ds.Tables(0).Rows(0).ToString)
@@ -135,7 +135,7 @@ Public Class PurchaseOrders
                 l_POCollection.Add(l_Po)
             Next
 
-            myCommand.Dispose()
+            myAdapter.Dispose()
             sqlComm.Dispose()
             myConnection.Close()
 

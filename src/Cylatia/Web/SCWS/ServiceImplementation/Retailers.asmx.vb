@@ -59,11 +59,11 @@ Public Class Retailers
             sqlComm.Parameters.Add(New IBM.Data.Informix.IfxParameter("price_code", "%" & RetailerListRequest.PriceBook & "%"))
             Debug.Print(strSqlCmd)
             Debug.Print(Now.ToString + " Start")
-            Dim myCommand As New IBM.Data.Informix.IfxDataAdapter(sqlComm)
+            Dim myAdapter As New IBM.Data.Informix.IfxDataAdapter(sqlComm)
             Dim ds As New System.Data.DataSet()
             sqlComm.CommandTimeout = 0 ' no timeout '
 
-            myCommand.Fill(ds, "Retailer")
+            myAdapter.Fill(ds, "Retailer")
             Debug.Print(Now.ToString + " end - " + ds.Tables(0).Rows.Count.ToString)
 
             For i As Integer = 0 To ds.Tables(0).Rows.Count - 1
@@ -90,7 +90,7 @@ Public Class Retailers
             Next
 
 
-            myCommand.Dispose()
+            myAdapter.Dispose()
             sqlComm.Dispose()
             myConnection.Close()
 
@@ -189,11 +189,11 @@ Public Class Retailers
             End If
             Debug.Print(strSqlCmd)
             Debug.Print(Now.ToString + " Start")
-            Dim myCommand As New IBM.Data.Informix.IfxDataAdapter(sqlComm)
+            Dim myAdapter As New IBM.Data.Informix.IfxDataAdapter(sqlComm)
             Dim ds As New System.Data.DataSet()
             sqlComm.CommandTimeout = 0 ' no timeout '
 
-            myCommand.Fill(ds, "Retailer")
+            myAdapter.Fill(ds, "Retailer")
             Debug.Print(Now.ToString + " end - " + ds.Tables(0).Rows.Count.ToString)
 
             For i As Integer = 0 To ds.Tables(0).Rows.Count - 1
@@ -230,7 +230,7 @@ Public Class Retailers
             Next
 
 
-            myCommand.Dispose()
+            myAdapter.Dispose()
             sqlComm.Dispose()
             myConnection.Close()
 
