@@ -169,7 +169,7 @@ Public Class WarehouseGun
     Private Function QuerySerialForLocnChange(ByVal pWHQM As WarehouseQueryMessage) As WarehouseQueryMessage
 
         Dim LocalDataSet As New DataSet
-        Dim X_serial As Long
+        Dim row_count As Long
         Dim cOBarCode As String
         Dim invoice As String = pWHQM.IOHSerial
 
@@ -184,12 +184,12 @@ Public Class WarehouseGun
                 pWHQM.IOHSerial = Left$(pWHQM.IOHSerial, 11)
 
                 ' check if we have a barcode ...
-                X_serial = Me.GetLocalTable("select * from x02_cont_load where barcode = ?", LocalDataSet, "w_cont_load", invoice)
-                If X_serial = 0 Then
+                row_count = Me.GetLocalTable("select * from x02_cont_load where barcode = ?", LocalDataSet, "w_cont_load", invoice)
+                If row_count = 0 Then
                     Dim month_year As String
                     month_year = Left(invoice, 6)
-                    X_serial = Me.GetLocalTable("select distinct invoice from olineitems where shipment_serial = ?", LocalDataSet, "x_new_serial", month_year)
-                    If X_serial <> 0 Then
+                    row_count = Me.GetLocalTable("select distinct invoice from olineitems where shipment_serial = ?", LocalDataSet, "x_new_serial", month_year)
+                    If row_count <> 0 Then
                         ' see if serial no has changed
                         Dim new_invoice As String
                         new_invoice = LocalDataSet.Tables("x_new_serial").Rows(0)("invoice").ToString
@@ -197,8 +197,8 @@ Public Class WarehouseGun
                             invoice = Left$(new_invoice, 6) & Mid$(invoice, 7)
                         End If
                         ' now get contload info 
-                        X_serial = Me.GetLocalTable("select * from x02_cont_load where barcode = ?", LocalDataSet, "w_cont_load", invoice)
-                        If X_serial = 0 Then
+                        row_count = Me.GetLocalTable("select * from x02_cont_load where barcode = ?", LocalDataSet, "w_cont_load", invoice)
+                        If row_count = 0 Then
                             ' not found
                             pWHQM.ResultCode = WarehouseQueryMessage.warehouseResultcodes.QUERYNOMATCH
                             pWHQM.ResultMessage = "BARCODE NOT FOUND"
@@ -214,21 +214,21 @@ Public Class WarehouseGun
                 ' we got a hit on a barcode though the serial may not be correct
                 invoice = LocalDataSet.Tables("w_cont_load").Rows(0)("invoice").ToString
                 Dim num_of_items As Integer
-                X_serial = Me.GetLocalTable("select count(*) from ion_hand where shipment_serial = ? and year_no = ? and period = ?", LocalDataSet, "w_count", invoice, Me.iuser_year_no, Me.iuser_period)
+                row_count = Me.GetLocalTable("select count(*) from ion_hand where shipment_serial = ? and year_no = ? and period = ?", LocalDataSet, "w_count", invoice, Me.iuser_year_no, Me.iuser_period)
                 num_of_items = Integer.Parse(LocalDataSet.Tables("w_count").Rows(0)(0).ToString, Globalization.NumberStyles.AllowDecimalPoint)
                 If num_of_items = 1 Then
-                    X_serial = Me.GetLocalTable("select * from ion_hand where shipment_serial = ? and year_no = ? and period = ?", LocalDataSet, "w_ion_hand", invoice, Me.iuser_year_no, Me.iuser_period)
+                    row_count = Me.GetLocalTable("select * from ion_hand where shipment_serial = ? and year_no = ? and period = ?", LocalDataSet, "w_ion_hand", invoice, Me.iuser_year_no, Me.iuser_period)
                 Else
-                    X_serial = Me.GetLocalTable("select * from ion_hand where shipment_serial = ? and product = ? and year_no = ? and period = ?", LocalDataSet, "w_ion_hand", invoice, LocalDataSet.Tables("w_cont_load").Rows(0)("acode"), Me.iuser_year_no, Me.iuser_period)
+                    row_count = Me.GetLocalTable("select * from ion_hand where shipment_serial = ? and product = ? and year_no = ? and period = ?", LocalDataSet, "w_ion_hand", invoice, LocalDataSet.Tables("w_cont_load").Rows(0)("acode"), Me.iuser_year_no, Me.iuser_period)
                 End If
-                If X_serial = 0 Then
+                If row_count = 0 Then
                     ' not on hand or not found
                     pWHQM.ResultCode = WarehouseQueryMessage.warehouseResultcodes.QUERYNOMATCH
                     pWHQM.ResultMessage = "Item Not Found"
                     Return pWHQM
                 End If
                 'see if product can be subject to location change
-                X_serial = Me.GetLocalTable("select * from oproduct where product = ?", LocalDataSet, "w_product", LocalDataSet.Tables("w_cont_load").Rows(0)("acode").ToString)
+                row_count = Me.GetLocalTable("select * from oproduct where product = ?", LocalDataSet, "w_product", LocalDataSet.Tables("w_cont_load").Rows(0)("acode").ToString)
                 If LocalDataSet.Tables("w_cont_load").Rows(0)("acode").ToString < "B" And LocalDataSet.Tables("w_product").Rows(0)("pack_qty").ToString = "1" Then
                     pWHQM.whItem = "L"
                 Else
@@ -243,15 +243,15 @@ Public Class WarehouseGun
                 End With
             Else
                 Dim number_of_items As Integer
-                X_serial = Me.GetLocalTable("select count(*) from x02_cont_load where invoice = ?", LocalDataSet, "w_count", invoice)
+                row_count = Me.GetLocalTable("select count(*) from x02_cont_load where invoice = ?", LocalDataSet, "w_count", invoice)
                 number_of_items = Integer.Parse(LocalDataSet.Tables("w_count").Rows(0)(0).ToString, Globalization.NumberStyles.AllowDecimalPoint)
                 If sysFunction.nz(number_of_items, "0").ToString = "0" Then
-                    X_serial = Me.GetLocalTable("select count(*) from ion_hand where shipment_serial = ? and year_no = ? and period = ?", LocalDataSet, "w_count", invoice, Me.iuser_year_no, Me.iuser_period)
+                    row_count = Me.GetLocalTable("select count(*) from ion_hand where shipment_serial = ? and year_no = ? and period = ?", LocalDataSet, "w_count", invoice, Me.iuser_year_no, Me.iuser_period)
                     number_of_items = Integer.Parse(LocalDataSet.Tables("w_count").Rows(0)(0).ToString, Globalization.NumberStyles.AllowDecimalPoint)
                     If number_of_items = 1 Then
-                        X_serial = Me.GetLocalTable("select * from x02_cont_load where invoice = ?", LocalDataSet, "w_cont_load", invoice)
-                        X_serial = Me.GetLocalTable("select * from ion_hand where shipment_serial = ? and year_no = ? and period = ?", LocalDataSet, "w_ion_hand", invoice, Me.iuser_year_no, Me.iuser_period)
-                        X_serial = Me.GetLocalTable("select * from oproduct where product = ?", LocalDataSet, "w_product", LocalDataSet.Tables("w_ion_hand").Rows(0)("product").ToString)
+                        row_count = Me.GetLocalTable("select * from x02_cont_load where invoice = ?", LocalDataSet, "w_cont_load", invoice)
+                        row_count = Me.GetLocalTable("select * from ion_hand where shipment_serial = ? and year_no = ? and period = ?", LocalDataSet, "w_ion_hand", invoice, Me.iuser_year_no, Me.iuser_period)
+                        row_count = Me.GetLocalTable("select * from oproduct where product = ?", LocalDataSet, "w_product", LocalDataSet.Tables("w_ion_hand").Rows(0)("product").ToString)
                         If LocalDataSet.Tables("w_ion_hand").Rows(0)("product").ToString < "B" And LocalDataSet.Tables("w_product").Rows(0)("pack_qty").ToString = "1" Then
                             pWHQM.whItem = "L"
                         Else
@@ -263,7 +263,7 @@ Public Class WarehouseGun
                             .IOHQtyOnHand = Long.Parse(LocalDataSet.Tables("w_ion_hand").Rows(0)("qty_on_hand").ToString, Globalization.NumberStyles.AllowDecimalPoint)
                         End With
                     Else
-                        If X_serial = 0 Or sysFunction.nz(number_of_items, "0") = "0" Then
+                        If row_count = 0 Or sysFunction.nz(number_of_items, "0") = "0" Then
                             pWHQM.ResultCode = WarehouseQueryMessage.warehouseResultcodes.QUERYNOMATCH
                             pWHQM.ResultMessage = "Item Not Found"
                             Return pWHQM
@@ -470,7 +470,7 @@ Public Class WarehouseGun
     Public Function StockTakeItem(ByVal stocktakeRequest As WarehouseQueryMessage) As WarehouseQueryMessage
 
         Dim LocalDataSet As New DataSet
-        Dim shipment_serial As Long
+        Dim row_count As Long
         Dim newStockTakeLocation As String
         Dim adjusted_serial As String
         Dim whStore As String
@@ -486,7 +486,7 @@ Public Class WarehouseGun
         whStore = stocktakeRequest.IOHStore
         Dim tmpProduct As String
         Dim XXlocn As String
-        Dim XX_serial As String
+        Dim XX_sql As String
 
         X_login = stocktakeRequest.login
         stk_date = Date.Now.Date
@@ -504,14 +504,14 @@ Public Class WarehouseGun
             Me.GetIUSERYearAndPeriod(LocalDataSet)
 
             ' fill product and ion_hand rows to prepare for input into tables
-            XX_serial = "select * from x02_cont_load where 1=0"
-            whCmd = New SqlCommand(XX_serial, whConn)
+            XX_sql = "select * from x02_cont_load where 1=0"
+            whCmd = New SqlCommand(XX_sql, whConn)
             whDataAdapter.SelectCommand = whCmd
             whDataAdapter.Fill(LocalDataSet, "x02_cont_load")
             rowCLoad = LocalDataSet.Tables("x02_cont_load").NewRow
 
-            XX_serial = "select * from ion_hand where 1=0"
-            whCmd = New SqlCommand(XX_serial, whConn)
+            XX_sql = "select * from ion_hand where 1=0"
+            whCmd = New SqlCommand(XX_sql, whConn)
             whDataAdapter.SelectCommand = whCmd
             whDataAdapter.Fill(LocalDataSet, "ion_hand")
             rowIONHand = LocalDataSet.Tables("ion_hand").NewRow
@@ -522,38 +522,38 @@ Public Class WarehouseGun
                 ' GET ADJUSTED SERIAL IN CASE WE HAVE BARCODE rather than SERIAL
                 adjusted_serial = Left$(adjusted_serial, 11)
 
-                XX_serial = "select * from x02_cont_load where (barcode = @p_shipment_serial)"
-                whDataAdapter.SelectCommand.CommandText = XX_serial
+                XX_sql = "select * from x02_cont_load where (barcode = @p_shipment_serial)"
+                whDataAdapter.SelectCommand.CommandText = XX_sql
                 whDataAdapter.SelectCommand.Parameters.Clear()
                 whDataAdapter.SelectCommand.Parameters.AddWithValue("@p_shipment_serial", adjusted_serial)
                 LocalDataSet.Tables.Remove("x02_cont_load")
-                shipment_serial = whDataAdapter.Fill(LocalDataSet, "x02_cont_load")
-                If shipment_serial <> 0 Then
+                row_count = whDataAdapter.Fill(LocalDataSet, "x02_cont_load")
+                If row_count <> 0 Then
                     rowCLoad = LocalDataSet.Tables("x02_cont_load").Rows(0)
                 End If
 
-                If shipment_serial = 0 Then
+                If row_count = 0 Then
                     ' either barcode not found
                     If adjusted_serial.Length = 10 Then
                         ' adjust serial just in case it barcode from around end of last year 2008 & early 2009 ..
                         ' use 8 digit code instead of 9 digits to check for barcodes  called 9###NNNNN instead of 9####NNNN
                         adjusted_serial = Left(adjusted_serial, 7) & "0" & Mid$(adjusted_serial, 8, 3)
-                        XX_serial = "select * from x02_cont_load where(barcode = @w_shipment_serial)"
-                        whDataAdapter.SelectCommand.CommandText = XX_serial
+                        XX_sql = "select * from x02_cont_load where(barcode = @w_shipment_serial)"
+                        whDataAdapter.SelectCommand.CommandText = XX_sql
                         whDataAdapter.SelectCommand.Parameters.Clear()
                         whDataAdapter.SelectCommand.Parameters.AddWithValue("@w_shipment_serial", adjusted_serial)
                         LocalDataSet.Tables.Remove("x02_cont_load")
-                        shipment_serial = whDataAdapter.Fill(LocalDataSet, "x02_cont_load")
-                        If shipment_serial <> 0 Then
+                        row_count = whDataAdapter.Fill(LocalDataSet, "x02_cont_load")
+                        If row_count <> 0 Then
                             rowCLoad = LocalDataSet.Tables("x02_cont_load").Rows(0)
                         End If
 
-                        If shipment_serial = 0 Then
+                        If row_count = 0 Then
                             ' check that barcode is not zapped
                             XXlocn = "NOTFOUND"
-                            shipment_serial = X02ZapLogAdd(adjusted_serial, newStockTakeLocation, XXlocn, X_login)
+                            row_count = X02ZapLogAdd(adjusted_serial, newStockTakeLocation, XXlocn, X_login)
 
-                            shipment_serial = X02ZappedAdd(adjusted_serial, newStockTakeLocation, XXlocn, whStore, X_login)
+                            row_count = X02ZappedAdd(adjusted_serial, newStockTakeLocation, XXlocn, whStore, X_login)
 
                             stocktakeRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.QUERYINVALID
                             stocktakeRequest.ResultMessage = "NOTFOUND1"
@@ -561,8 +561,8 @@ Public Class WarehouseGun
                             Return stocktakeRequest
                         Else
                             ' Check if it has been zapped
-                            XX_serial = "select * from x02_zapped where (barcode = @w_shipment_serial)"
-                            whCmd.CommandText = XX_serial
+                            XX_sql = "select * from x02_zapped where (barcode = @w_shipment_serial)"
+                            whCmd.CommandText = XX_sql
                             whCmd.Parameters.Clear()
                             whCmd.Parameters.AddWithValue("@w_shipment_serial", adjusted_serial)
                             whDataAdapter.SelectCommand = whCmd
@@ -570,17 +570,17 @@ Public Class WarehouseGun
                                 ' remove local table if exists
                                 LocalDataSet.Tables.Remove("x02_zapped")
                             End If
-                            shipment_serial = whDataAdapter.Fill(LocalDataSet, "x02_zapped")
-                            If shipment_serial <> 0 Then
+                            row_count = whDataAdapter.Fill(LocalDataSet, "x02_zapped")
+                            If row_count <> 0 Then
                                 ' found and x zapped 
-                                XX_serial = "update x02_zapped set location = @w_location where (barcode = @w_shipment_serial)"
-                                whCmd.CommandText = XX_serial
+                                XX_sql = "update x02_zapped set location = @w_location where (barcode = @w_shipment_serial)"
+                                whCmd.CommandText = XX_sql
                                 whCmd.Parameters.Clear()
                                 whCmd.Parameters.AddWithValue("@w_location", newStockTakeLocation)
                                 whCmd.Parameters.AddWithValue("@w_shipment_serial", adjusted_serial)
-                                shipment_serial = whCmd.ExecuteNonQuery()
+                                row_count = whCmd.ExecuteNonQuery()
                                 ' x-zap the cont_load table
-                                shipment_serial = Me.UpdateX02ContLoadLocation(adjusted_serial, newStockTakeLocation)
+                                row_count = Me.UpdateX02ContLoadLocation(adjusted_serial, newStockTakeLocation)
                                 'log the x-zap
                                 X02ZapLogAdd(adjusted_serial, newStockTakeLocation, "X ZAP", X_login)
 
@@ -597,7 +597,7 @@ Public Class WarehouseGun
                                         adjusted_serial = Left$(adjusted_serial, 6)
                                     End If
                                 End If
-                                shipment_serial = GetIONHandForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
+                                row_count = GetIONHandForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
                                 stocktakeRequest.IOHGeneralProduct = rowIONHand("product").ToString
                                 stocktakeRequest.IOHDescription = rowIONHand("description").ToString
                                 stocktakeRequest.IOHQtyOnHand = Long.Parse(sysFunction.nz(rowIONHand("qty_on_hand"), "0").ToString, Globalization.NumberStyles.AllowDecimalPoint)
@@ -627,7 +627,7 @@ Public Class WarehouseGun
                                     whDataAdapter.Update(LocalDataSet, "ion_hand_move")
 
                                     ' MOVE stock on ion_hand
-                                    shipment_serial = UpdateIONHandForSerialAndProduct(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, rowIONHand("product").ToString, XXlocn)
+                                    row_count = UpdateIONHandForSerialAndProduct(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, rowIONHand("product").ToString, XXlocn)
                                 End If
                                 stocktakeRequest.IOHOldLocation = XXlocn
                                 stocktakeRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.STKMOVED
@@ -641,18 +641,18 @@ Public Class WarehouseGun
                         check_it = GetIONHandCountForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet)
                         If check_it = 1 Then
                             ' only one item on ion hand 
-                            shipment_serial = GetIONHandForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
+                            row_count = GetIONHandForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
                         Else
                             If Long.Parse(rowCLoad("line").ToString, Globalization.NumberStyles.AllowDecimalPoint) = 0 Then
                                 tmpProduct = rowCLoad("mcode").ToString
                             Else
                                 tmpProduct = rowCLoad("acode").ToString
                             End If
-                            shipment_serial = GetIONHandForProductAndSerial(adjusted_serial, tmpProduct, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
-                            If shipment_serial = 0 Then
+                            row_count = GetIONHandForProductAndSerial(adjusted_serial, tmpProduct, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
+                            If row_count = 0 Then
                                 X02ZappedAdd(barcode, newStockTakeLocation, "NOONHAND", whStore, X_login)
-                                shipment_serial = Me.UpdateX02ContLoadLocation(barcode, newStockTakeLocation)
-                                shipment_serial = X02ZapLogAdd(barcode, newStockTakeLocation, "NOONHAND", X_login)
+                                row_count = Me.UpdateX02ContLoadLocation(barcode, newStockTakeLocation)
+                                row_count = X02ZapLogAdd(barcode, newStockTakeLocation, "NOONHAND", X_login)
                                 stocktakeRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.NOONHAND1
                                 stocktakeRequest.ResultMessage = "NO ON-HAND RECORD1"
                                 Me.whConn.Close()
@@ -664,7 +664,7 @@ Public Class WarehouseGun
                         ' must be invalid length   --- zap bar code & return "NOTFOUND" code
                         XXlocn = "NOTFOUND"
                         Me.X02ZappedAdd(adjusted_serial, newStockTakeLocation, XXlocn, whStore, X_login)
-                        shipment_serial = Me.UpdateX02ContLoadLocation(adjusted_serial, newStockTakeLocation)
+                        row_count = Me.UpdateX02ContLoadLocation(adjusted_serial, newStockTakeLocation)
                         Me.X02ZapLogAdd(adjusted_serial, newStockTakeLocation, XXlocn, X_login)
                         stocktakeRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.ZAPPEDLOCATION
                         stocktakeRequest.ResultMessage = "NOTFOUND2"
@@ -674,25 +674,25 @@ Public Class WarehouseGun
                     End If
                 Else
                     ' already in x02_cont_load 
-                    XX_serial = "select * from x02_zapped where (barcode = @w_shipment_serial)"
-                    whCmd.CommandText = XX_serial
+                    XX_sql = "select * from x02_zapped where (barcode = @w_shipment_serial)"
+                    whCmd.CommandText = XX_sql
                     whCmd.Parameters.Clear()
                     whCmd.Parameters.AddWithValue("@w_shipment_serial", adjusted_serial)
                     whDataAdapter.SelectCommand = whCmd
                     If LocalDataSet.Tables.Contains("x02_zapped") = True Then
                         LocalDataSet.Tables.Remove("x02_zapped")
                     End If
-                    shipment_serial = whDataAdapter.Fill(LocalDataSet, "x02_zapped")
-                    If shipment_serial <> 0 Then
+                    row_count = whDataAdapter.Fill(LocalDataSet, "x02_zapped")
+                    If row_count <> 0 Then
                         ' found and x zapped -- need to set Barcode to unzapped so we can update x02 tables
-                        XX_serial = "update x02_zapped set location = @w_location where (barcode = @w_shipment_serial)"
-                        whCmd.CommandText = XX_serial
+                        XX_sql = "update x02_zapped set location = @w_location where (barcode = @w_shipment_serial)"
+                        whCmd.CommandText = XX_sql
                         whCmd.Parameters.Clear()
                         whCmd.Parameters.AddWithValue("@w_location", newStockTakeLocation)
                         whCmd.Parameters.AddWithValue("@w_shipment_serial", adjusted_serial)
-                        shipment_serial = whCmd.ExecuteNonQuery()
+                        row_count = whCmd.ExecuteNonQuery()
                         ' x-zap the cont_load table
-                        shipment_serial = Me.UpdateX02ContLoadLocation(adjusted_serial, newStockTakeLocation)
+                        row_count = Me.UpdateX02ContLoadLocation(adjusted_serial, newStockTakeLocation)
                         'log the x-zap
                         X02ZapLogAdd(adjusted_serial, newStockTakeLocation, "X ZAP", X_login)
                         stocktakeRequest.IOHSerial = adjusted_serial
@@ -712,7 +712,7 @@ Public Class WarehouseGun
                         check_it = Me.GetIONHandCountForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet)
                         If check_it = 1 Then
                             'one product on heap
-                            shipment_serial = Me.GetIONHandForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
+                            row_count = Me.GetIONHandForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
                         Else
                             ' multiple products on heap
                             If Long.Parse(rowCLoad("line").ToString, Globalization.NumberStyles.AllowDecimalPoint) = 0 Then
@@ -720,8 +720,8 @@ Public Class WarehouseGun
                             Else
                                 tmpProduct = rowCLoad("acode").ToString
                             End If
-                            shipment_serial = GetIONHandForProductAndSerial(adjusted_serial, tmpProduct, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
-                            If shipment_serial = 0 Then
+                            row_count = GetIONHandForProductAndSerial(adjusted_serial, tmpProduct, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
+                            If row_count = 0 Then
                                 X02ZapLogAdd(barcode, newStockTakeLocation, "NOONHAND", X_login)
                                 stocktakeRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.NOONHAND2
                                 stocktakeRequest.ResultMessage = "NO ON-HAND2"
@@ -759,7 +759,7 @@ Public Class WarehouseGun
                             LocalDataSet.Tables("ion_hand_move").Rows.Add(rowLocalMove)
                             whDataAdapter.Update(LocalDataSet, "ion_hand_move")
                             ' MOVE stock on ion_hand
-                            shipment_serial = UpdateIONHandForSerialAndProduct(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, rowIONHand("product").ToString, XXlocn)
+                            row_count = UpdateIONHandForSerialAndProduct(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, rowIONHand("product").ToString, XXlocn)
                         End If
                         stocktakeRequest.IOHOldLocation = XXlocn
                         stocktakeRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.STKMOVED2
@@ -772,7 +772,7 @@ Public Class WarehouseGun
                     check_it = Me.GetIONHandCountForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet)
                     If check_it = 1 Then
                         ' only one item on ion hand 
-                        shipment_serial = Me.GetIONHandForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
+                        row_count = Me.GetIONHandForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
                     Else
                         ' need to find item based on product ...
                         If Long.Parse(rowCLoad("line").ToString, Globalization.NumberStyles.AllowDecimalPoint) = 0 Then
@@ -780,10 +780,10 @@ Public Class WarehouseGun
                         Else
                             tmpProduct = rowCLoad("acode").ToString
                         End If
-                        shipment_serial = GetIONHandForProductAndSerial(adjusted_serial, tmpProduct, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
-                        If shipment_serial = 0 Then
+                        row_count = GetIONHandForProductAndSerial(adjusted_serial, tmpProduct, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
+                        If row_count = 0 Then
                             Me.X02ZappedAdd(barcode, newStockTakeLocation, "NOONHAND", whStore, X_login)
-                            shipment_serial = Me.UpdateX02ContLoadLocation(barcode, newStockTakeLocation)
+                            row_count = Me.UpdateX02ContLoadLocation(barcode, newStockTakeLocation)
                             Me.X02ZapLogAdd(barcode, newStockTakeLocation, "NOONHAND", X_login)
                             stocktakeRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.NOONHAND3
                             stocktakeRequest.ResultMessage = "NO ON-HAND3"
@@ -799,11 +799,11 @@ Public Class WarehouseGun
                 check_it = Me.GetIONHandCountForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet)
                 If check_it = 1 Then
                     ' only one item on ion hand 
-                    shipment_serial = Me.GetIONHandForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
+                    row_count = Me.GetIONHandForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
                 Else
                     If check_it = 0 Then
                         Me.X02ZappedAdd(barcode, newStockTakeLocation, "NOONHAND", whStore, X_login)
-                        shipment_serial = Me.UpdateX02ContLoadLocation(barcode, newStockTakeLocation)
+                        row_count = Me.UpdateX02ContLoadLocation(barcode, newStockTakeLocation)
                         Me.X02ZapLogAdd(barcode, newStockTakeLocation, "NOONHAND", X_login)
                         stocktakeRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.NOONHAND4
                         stocktakeRequest.ResultMessage = "NO ON-HAND4"
@@ -813,7 +813,7 @@ Public Class WarehouseGun
                     Else
                         ' already found, just zap the old barcode & leave without  changing anything
                         Me.X02ZappedAdd(barcode, newStockTakeLocation, "MULTIPLE", whStore, X_login)
-                        shipment_serial = Me.UpdateX02ContLoadLocation(barcode, newStockTakeLocation)
+                        row_count = Me.UpdateX02ContLoadLocation(barcode, newStockTakeLocation)
                         Me.X02ZapLogAdd(barcode, newStockTakeLocation, "MULTIPLE", X_login)
                         stocktakeRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.WHMULTIPLETAKE
                         stocktakeRequest.ResultMessage = "MULTIPLE"
@@ -832,8 +832,8 @@ Public Class WarehouseGun
             ' all is OK - now update tables
             ' shipment_serial needs to be stripped of invoice stuff
             X02ZappedAdd(barcode, newStockTakeLocation, rowIONHand("location").ToString, rowIONHand("store").ToString, X_login)
-            shipment_serial = UpdateX02ContLoadLocation(barcode, newStockTakeLocation)
-            shipment_serial = X02ZapLogAdd(barcode, newStockTakeLocation, rowIONHand("location").ToString, X_login)
+            row_count = UpdateX02ContLoadLocation(barcode, newStockTakeLocation)
+            row_count = X02ZapLogAdd(barcode, newStockTakeLocation, rowIONHand("location").ToString, X_login)
 
             adjusted_serial = sysFunction.nz(rowCLoad("invoice"), adjusted_serial).ToString
             If rowCLoad("invoice") Is DBNull.Value Then
@@ -858,9 +858,9 @@ Public Class WarehouseGun
                 Else
                     tmpProduct = rowCLoad("acode").ToString
                 End If
-                shipment_serial = GetIONHandForProductAndSerial(adjusted_serial, tmpProduct, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
+                row_count = GetIONHandForProductAndSerial(adjusted_serial, tmpProduct, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
             Else
-                shipment_serial = GetIONHandForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
+                row_count = GetIONHandForSerial(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, LocalDataSet, rowIONHand)
             End If
 
             If Left$(rowCLoad("acode").ToString, 1) >= "A" Then
@@ -887,7 +887,7 @@ Public Class WarehouseGun
                 LocalDataSet.Tables("ion_hand_move").Rows.Add(rowLocalMove)
                 whDataAdapter.Update(LocalDataSet, "ion_hand_move")
                 'MOVE stock on ion_hand
-                shipment_serial = UpdateIONHandForSerialAndProduct(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, rowIONHand("product").ToString, XXlocn)
+                row_count = UpdateIONHandForSerialAndProduct(adjusted_serial, Me.iuser_year_no.ToString(), Me.iuser_period, rowIONHand("product").ToString, XXlocn)
                 stocktakeRequest.IOHOldLocation = XXlocn
 
             End If
@@ -1037,14 +1037,14 @@ Public Class WarehouseGun
         Dim invoice As String
         Dim have_serial As Long
         Dim barcode As String
-        Dim oldinv As String
+        Dim run_id As String
 
         Dim status_change_time As Date
 
         Dim serial As String
         Dim rat_stat As String
         Dim check_it As Long
-        Dim X As String
+        Dim X_invoice As String
 
         Try
             whRunRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.LOADGENERALFAULT
@@ -1053,7 +1053,7 @@ Public Class WarehouseGun
             invoice = Left$(whRunRequest.Invoice, 6)
             whRunRequest.RunID = sysFunction.nz(whRunRequest.RunID, "").ToString.ToUpper
 
-            oldinv = whRunRequest.RunID
+            run_id = whRunRequest.RunID
 
             If Left$(serial, 2) = "ZZ" Then
                 ' display items to be loaded
@@ -1067,27 +1067,27 @@ Public Class WarehouseGun
                 End If
 
                 ' need to set invoice variable as barcode has been replaced by item variable.
-                X = barcode
-                have_serial = GetOruns(X, oldinv, LocalDataSet, "w_oruns")
+                X_invoice = barcode
+                have_serial = GetOruns(X_invoice, run_id, LocalDataSet, "w_oruns")
                 If have_serial = 0 Then
-                    have_serial = GetOruns(X, "", LocalDataSet, "x_old_run")
+                    have_serial = GetOruns(X_invoice, "", LocalDataSet, "x_old_run")
                     If have_serial <> 0 Then
                         run_created = True
-                        whRunRequest.ResultMessage = "Job " & X & " removed from run " & Trim(LocalDataSet.Tables("x_old_run").Rows(0)("run_id").ToString)
+                        whRunRequest.ResultMessage = "Job " & X_invoice & " removed from run " & Trim(LocalDataSet.Tables("x_old_run").Rows(0)("run_id").ToString)
                         ' delete it
                         whCmd = New SqlCommand("delete from oruns where invoice = @p_invoice", whConn)
                         whCmd.Parameters.Clear()
-                        whCmd.Parameters.AddWithValue("@p_invoice", X)
+                        whCmd.Parameters.AddWithValue("@p_invoice", X_invoice)
                         have_serial = whCmd.ExecuteNonQuery
                     End If
 
-                    have_serial = GetOruns("", oldinv, LocalDataSet, "x_oruns")
+                    have_serial = GetOruns("", run_id, LocalDataSet, "x_oruns")
                     row_run = LocalDataSet.Tables("w_oruns").NewRow
-                    row_run("run_id") = oldinv
-                    row_run("invoice") = X
+                    row_run("run_id") = run_id
+                    row_run("invoice") = X_invoice
                     row_run("run_date") = LocalDataSet.Tables("x_oruns").Rows(0)("run_date")
                     row_run("run_carrier1") = LocalDataSet.Tables("x_oruns").Rows(0)("run_carrier1")
-                    GetOinvoicesForInvoice(X, LocalDataSet, "x_oinvoices")
+                    GetOinvoicesForInvoice(X_invoice, LocalDataSet, "x_oinvoices")
                     row_run("run_carrier3") = Mid$(LocalDataSet.Tables("x_oinvoices").Rows(0)("carrier").ToString, 11, 10)
                     row_run("check_flag") = "A"
                     row_run("checked") = "Y"
@@ -1113,7 +1113,7 @@ Public Class WarehouseGun
                 row_truck_load("load_seq") = MAX_LOAD_SEQ
                 row_truck_load("pack_date") = New System.Data.SqlTypes.SqlDateTime(status_change_time.Date)
                 row_truck_load("pack_time") = New System.Data.SqlTypes.SqlDateTime(status_change_time.ToLocalTime)
-                row_truck_load("run_id") = oldinv
+                row_truck_load("run_id") = run_id
                 With whRunRequest
                     .IOHQtyCommitted = Long.Parse(row_truck_load("load_seq").ToString)
                     .IOHGeneralProduct = Trim(row_truck_load("mcode").ToString)
@@ -1182,7 +1182,7 @@ Public Class WarehouseGun
                         serial = Trim(LocalDataSet.Tables("w_cont_load").Rows(0)("invoice").ToString)
                     End If
                 End If
-                X = ""
+                X_invoice = ""
                 have_serial = GetLocalTable("select distinct invoice, inv_date from olineitems where shipment_serial = ? order by inv_date desc", LocalDataSet, "x_olineitems", serial)
                 If have_serial = 0 Then
                     'not found - error
@@ -1190,16 +1190,16 @@ Public Class WarehouseGun
                     whRunRequest.ResultMessage = "Serial number not found in order"
                     Return whRunRequest
                 End If
-                X = Trim(LocalDataSet.Tables("x_olineitems").Rows(0)("invoice").ToString)
-                If X <> invoice Then
+                X_invoice = Trim(LocalDataSet.Tables("x_olineitems").Rows(0)("invoice").ToString)
+                If X_invoice <> invoice Then
                     whRunRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.SERIALNOTINJOB
-                    whRunRequest.ResultMessage = "Serial not on job (inv: " & X & vbNewLine & " job:" & invoice & vbNewLine & " barcode:" & whRunRequest.Barcode & vbNewLine & " run:" & whRunRequest.RunID & ")"
+                    whRunRequest.ResultMessage = "Serial not on job (inv: " & X_invoice & vbNewLine & " job:" & invoice & vbNewLine & " barcode:" & whRunRequest.Barcode & vbNewLine & " run:" & whRunRequest.RunID & ")"
                     Return whRunRequest
                 End If
                 row_truck_load("invoice") = invoice
 
                 row_truck_load("shipment_serial") = serial
-                have_serial = GetOruns(invoice, oldinv, LocalDataSet, "w_oruns")
+                have_serial = GetOruns(invoice, run_id, LocalDataSet, "w_oruns")
                 If have_serial = 0 Then
                     'create a run if it does not exist
                     have_serial = GetLocalTable("select * from oruns where invoice = ?", LocalDataSet, "x_old_run", invoice)
@@ -1214,9 +1214,9 @@ Public Class WarehouseGun
                         have_serial = whCmd.ExecuteNonQuery
                     End If
 
-                    have_serial = GetOruns("", oldinv, LocalDataSet, "x_oruns")
+                    have_serial = GetOruns("", run_id, LocalDataSet, "x_oruns")
                     row_run = LocalDataSet.Tables("w_oruns").NewRow
-                    row_run("run_id") = oldinv
+                    row_run("run_id") = run_id
                     row_run("invoice") = invoice
                     row_run("run_date") = LocalDataSet.Tables("x_oruns").Rows(0)("run_date")
                     row_run("run_carrier1") = LocalDataSet.Tables("x_oruns").Rows(0)("run_carrier1")
@@ -1283,8 +1283,8 @@ Public Class WarehouseGun
                 status_change_time = Date.Now
                 whCmd = New SqlCommand("update oruns set check_flag = 'L' where invoice = @p_inv and run_id = @p_run", whConn)
                 whCmd.Parameters.Clear()
-                whCmd.Parameters.AddWithValue("@p_inv", X)
-                whCmd.Parameters.AddWithValue("@p_run", oldinv)
+                whCmd.Parameters.AddWithValue("@p_inv", X_invoice)
+                whCmd.Parameters.AddWithValue("@p_run", run_id)
                 whCmd.ExecuteNonQuery()
 
 
@@ -1325,9 +1325,9 @@ Public Class WarehouseGun
                 row_truck_load("pack_date") = status_change_time.Date.ToShortDateString
                 row_truck_load("pack_time") = status_change_time.ToString("HH:mm")
                 row_truck_load("pack_time") = whRunRequest.login
-                row_truck_load("run_id") = oldinv
+                row_truck_load("run_id") = run_id
                 'check whether we have item already loaded.
-                have_serial = GetLocalTable("select * from x02_truck_load where run_id = ? and barcode = ?", LocalDataSet, "x_truck_load", oldinv, row_truck_load("barcode"))
+                have_serial = GetLocalTable("select * from x02_truck_load where run_id = ? and barcode = ?", LocalDataSet, "x_truck_load", run_id, row_truck_load("barcode"))
                 If have_serial = 0 Then
                     'add new load
                     MAX_LOAD_SEQ = MAX_LOAD_SEQ + 1
@@ -1388,15 +1388,15 @@ Public Class WarehouseGun
 
         Dim retCRows As Long
         Dim X_invoice As String
-        Dim XX_serial As String
+        Dim container As String
         Dim return_value As Long
         Dim row_run As DataRow
         Dim serial As String
-        Dim container As String
+        Dim invoice As String
         Dim item_datetime As Date
         Dim item_time As String
 
-        container = Left$(whCntnrRequest.Invoice, 6)
+        invoice = Left$(whCntnrRequest.Invoice, 6)
         serial = whCntnrRequest.Barcode
 
         Me.initDBConnection()
@@ -1404,13 +1404,13 @@ Public Class WarehouseGun
         Dim truckcmdbuilder As New SqlClient.SqlCommandBuilder(whDataAdapter)
         whCntnrRequest.ResultMessage = "Default Message"
 
-        XX_serial = whCntnrRequest.RunID
+        container = whCntnrRequest.RunID
         Try
             whSQL = "select * " & _
                   "from x02_container " & _
                   "where container = ? "
-            retCRows = Me.GetLocalTable(whSQL, LocalDataSet, "w_cont", XX_serial)
-            retCRows = Me.GetLocalTable("select * from oinvoices where invoice = ?", LocalDataSet, "w_oinvoices_count", container)
+            retCRows = Me.GetLocalTable(whSQL, LocalDataSet, "w_cont", container)
+            retCRows = Me.GetLocalTable("select * from oinvoices where invoice = ?", LocalDataSet, "w_oinvoices_count", invoice)
             If retCRows = 0 Then
                 whCntnrRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.CONTAINERJOBNOTFOUND
                 whCntnrRequest.ResultMessage = "Invoice not found"
@@ -1429,9 +1429,9 @@ Public Class WarehouseGun
                 Else
                     X_invoice = Trim(ldstables("w_olineitems").Rows(0)("invoice").ToString)
                 End If
-                If X_invoice <> container Then
+                If X_invoice <> invoice Then
                     whCntnrRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.ITEMONOTHERJOB
-                    whCntnrRequest.ResultMessage = "Serial not on job (inv: " & X_invoice & vbNewLine & " job:" & container & ")"
+                    whCntnrRequest.ResultMessage = "Serial not on job (inv: " & X_invoice & vbNewLine & " job:" & invoice & ")"
                     Return whCntnrRequest
                 End If
             Else
@@ -1442,7 +1442,7 @@ Public Class WarehouseGun
             whCmd = Nothing
 
             ' we know that barcode exists - need to check order-status & whether it's been loaded on cont before...
-            retCRows = Me.GetLocalTable("select * from oinvoices where invoice = ?", LocalDataSet, "w_oinvoices", container)
+            retCRows = Me.GetLocalTable("select * from oinvoices where invoice = ?", LocalDataSet, "w_oinvoices", invoice)
             If retCRows = 0 Then
                 whCntnrRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.CONTAINERJOBNOTFOUND
                 whCntnrRequest.ResultMessage = "No invoice record!"
@@ -1477,10 +1477,10 @@ Public Class WarehouseGun
 
                     item_datetime = Date.Today
                     item_time = TimeOfDay.ToString("HH:mm")
-                    retCRows = Me.GetLocalTable("select * from ostatus_log where invoice = ? and chg_time = ? and chg_date = ?", LocalDataSet, "w_ostatus_log", container, item_time, item_datetime.ToString("dd/MM/yy"))
+                    retCRows = Me.GetLocalTable("select * from ostatus_log where invoice = ? and chg_time = ? and chg_date = ?", LocalDataSet, "w_ostatus_log", invoice, item_time, item_datetime.ToString("dd/MM/yy"))
                     If retCRows = 0 Then
                         row_run = ldstables("w_ostatus_log").NewRow
-                        row_run("invoice") = container
+                        row_run("invoice") = invoice
                         row_run("debtor") = ldstables("w_oinvoices").Rows(0)("debtor")
                         row_run("old_status") = "Store - " & Trim(ldstables("w_oinvoices").Rows(0)("store").ToString)
                         row_run("new_status") = "Store - " & Trim(ldstables("w_cont").Rows(0)("store").ToString) & " BAR02"
@@ -1505,10 +1505,10 @@ Public Class WarehouseGun
                     Else
                         item_datetime = Date.Today
                         item_time = TimeOfDay.ToString("HH:mm")
-                        retCRows = Me.GetLocalTable("select * from ostatus_log where invoice = ? and chg_time = ? and chg_date = ?", LocalDataSet, "w_ostatus_log", container, item_time, item_datetime.ToString("dd/MM/yy"))
+                        retCRows = Me.GetLocalTable("select * from ostatus_log where invoice = ? and chg_time = ? and chg_date = ?", LocalDataSet, "w_ostatus_log", invoice, item_time, item_datetime.ToString("dd/MM/yy"))
                         If retCRows = 0 Then
                             row_run = ldstables("w_ostatus_log").NewRow
-                            row_run("invoice") = container
+                            row_run("invoice") = invoice
                             row_run("debtor") = Trim(ldstables("w_oinvoices").Rows(0)("debtor").ToString)
                             row_run("old_status") = "Store - " & Trim(ldstables("w_oinvoices").Rows(0)("store").ToString)
                             row_run("new_status") = "Store - " & Trim(ldstables("w_cont").Rows(0)("store").ToString) & " BAR02"
@@ -1524,14 +1524,14 @@ Public Class WarehouseGun
                 End If
             End If
 
-            retCRows = Me.GetLocalTable("select * from x02_manifest where invoice = ?", LocalDataSet, "w_manifest", container)
+            retCRows = Me.GetLocalTable("select * from x02_manifest where invoice = ?", LocalDataSet, "w_manifest", invoice)
             If retCRows = 0 Then
-                ldstables("w_manifest").Rows.Add(0, container, "", XX_serial, DBNull.Value, "", "", "", "", "", "", "", Trim(ldstables("w_cont").Rows(0)("vessel").ToString), Trim(ldstables("w_cont").Rows(0)("eta_date").ToString), "", Trim(ldstables("w_cont").Rows(0)("destination").ToString))
+                ldstables("w_manifest").Rows.Add(0, invoice, "", container, DBNull.Value, "", "", "", "", "", "", "", Trim(ldstables("w_cont").Rows(0)("vessel").ToString), Trim(ldstables("w_cont").Rows(0)("eta_date").ToString), "", Trim(ldstables("w_cont").Rows(0)("destination").ToString))
                 whDataAdapter.SelectCommand.CommandText = "select * from x02_manifest where 1=0"
                 truckcmdbuilder.RefreshSchema()
                 whDataAdapter.Update(LocalDataSet, "w_manifest")
             Else
-                If (Trim(ldstables("w_manifest").Rows(0)("pre_ship").ToString) <> XX_serial) Then
+                If (Trim(ldstables("w_manifest").Rows(0)("pre_ship").ToString) <> container) Then
                     ' make exception for return of item from TRUCK to be loaded to cont - 
                     ' WILL POS DIRECTLY FROM cont_load to TRUCK in that case - 
                     If Not (Trim(ldstables("w_manifest").Rows(0)("pre_ship").ToString) = "") And Not (Trim(ldstables("w_manifest").Rows(0)("pre_ship").ToString) = "NEW") Then
@@ -1566,7 +1566,7 @@ Public Class WarehouseGun
             ' row does not exist - increment commitment number and create new record
             whCmd = New SqlCommand("select max(load_seq) as max_load_seq from x02_cont_load where load_cont = @p_cont", whConn)
             whCmd.Parameters.Clear()
-            whCmd.Parameters.AddWithValue("@p_cont", XX_serial)
+            whCmd.Parameters.AddWithValue("@p_cont", container)
             whDataAdapter.SelectCommand = whCmd
 
             lstBoxes = Long.Parse(sysFunction.nz(whCmd.ExecuteScalar, "0"))
@@ -1589,24 +1589,24 @@ Public Class WarehouseGun
             whCmd.Parameters.AddWithValue("@p_load_time", TimeOfDay.ToString("HH:mm"))
             whCmd.Parameters.AddWithValue("@p_load_who", whCntnrRequest.login)
             whCmd.Parameters.AddWithValue("@p_load_seq", whCntnrRequest.IOHQtyCommitted)
-            whCmd.Parameters.AddWithValue("@p_load_cont", XX_serial)
+            whCmd.Parameters.AddWithValue("@p_load_cont", container)
             whCmd.Parameters.AddWithValue("@p_key", serial)
             return_value = whCmd.ExecuteNonQuery
 
             lstSQLCriteria2 = " where invoice = @p_key"
             whCmd.CommandText = lstSQLCriteria1 & " " & lstSQLCriteria2
-            whCmd.Parameters("@p_key").Value = container
+            whCmd.Parameters("@p_key").Value = invoice
             return_value = whCmd.ExecuteNonQuery
 
             whCmd = New SqlCommand("update x02_manifest set pre_ship = @p_preship where invoice = @p_invoice", whConn)
             whCmd.Parameters.Clear()
-            whCmd.Parameters.AddWithValue("@p_preship", XX_serial)
-            whCmd.Parameters.AddWithValue("@p_invoice", container)
+            whCmd.Parameters.AddWithValue("@p_preship", container)
+            whCmd.Parameters.AddWithValue("@p_invoice", invoice)
             whCmd.ExecuteNonQuery()
 
             whCmd = New SqlCommand("update x02_container set status = 'LOADING' where container = @p_container", whConn)
             whCmd.Parameters.Clear()
-            whCmd.Parameters.AddWithValue("@p_container", XX_serial)
+            whCmd.Parameters.AddWithValue("@p_container", container)
             whCmd.ExecuteNonQuery()
 
             whCntnrRequest.ResultCode = WarehouseQueryMessage.warehouseResultcodes.CONLOADOK
