@@ -100,12 +100,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
 
     Public Function GetStocktakeCount(ByVal lvGetStocktakeCountRequest As String) As Integer Implements IFinishedItemStocktake.GetStocktakeCount
 
-      Dim lcFinishedItemStkTakeAction As StocktakeAction = New StocktakeAction
-
-
-      Dim i As Integer = 1
-
-      Return i
+      Return 1
 
     End Function
 

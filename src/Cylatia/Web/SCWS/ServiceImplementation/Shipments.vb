@@ -237,10 +237,7 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
                     ifxSQLConnection.Close()
                 End If
             End Try
-            Dim shipmentres As New ServiceContracts.ShipmentResponse
-            shipmentres.DBResponse = responseStatus
-
-            Return shipmentres.DBResponse
+            Return responseStatus
 
         End Function
 
@@ -266,8 +263,6 @@ Namespace Cylatia.Web.SCWS.ServiceImplementation
             If cLoginCheck.RemoteLabelSvcCheck(lvGetByShippingRefRequest.LoginToken) = False Then
                 Throw New System.Security.SecurityException("Login/Password Invalid")
             End If
-            Dim iRequest As ServiceContracts.ShippingEndCustInfoRequest = lvGetByShippingRefRequest
-
             Dim iData As DataTypes.ShippingEndCustDeliveryInfo = Nothing
             Dim iCollection As DataTypes.ShippingEndCustDeliveryCollection = New DataTypes.ShippingEndCustDeliveryCollection
 

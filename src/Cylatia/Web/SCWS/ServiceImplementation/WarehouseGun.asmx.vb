@@ -120,7 +120,6 @@ Public Class WarehouseGun
             whDataAdapter.SelectCommand.Parameters.Clear()
             whDataAdapter.SelectCommand.Parameters.AddWithValue("@p_invoice", movedSerial)
 
-            return_val = New Object
             return_val = whDataAdapter.SelectCommand.ExecuteScalar()
             Dim X_return_val As String = sysFunction.nz(return_val, "")
 
@@ -1042,7 +1041,6 @@ Public Class WarehouseGun
         Dim status_change_time As Date
 
         Dim serial As String
-        Dim rat_stat As String
         Dim check_it As Long
         Dim X_invoice As String
 
@@ -1233,8 +1231,6 @@ Public Class WarehouseGun
                 End If
 
                 serial = sysFunction.nz(barcode, "")
-
-                rat_stat = serial
 
                 check_it = 0
                 If serial.Length > 9 Then
