@@ -314,7 +314,7 @@ Public Class WarehouseGun
             Next
             Return True
         Else
-            QueryResponse.ResultMessage = "Error processing " & whDataAdapter.SelectCommand.CommandText.ToString & " with an invoice of " & x_shipment
+            QueryResponse.ResultMessage = "Error processing " & whDataAdapter.SelectCommand.CommandText & " with an invoice of " & x_shipment
             Return False
         End If
     End Function

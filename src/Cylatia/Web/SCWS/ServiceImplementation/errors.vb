@@ -28,14 +28,14 @@ Friend Class errors
 
             errstr = errstr & "SQL Error # " & i & vbCrLf
             errstr = errstr & "-------------" & vbCrLf
-            errstr = errstr & "   Message = " & CType(ex.Errors(i), SqlError).Message & vbCrLf
-            errstr = errstr & "    Server = " & CType(ex.Errors(i), SqlError).Server & vbCrLf
-            errstr = errstr & "     Class = " & CType(ex.Errors(i), SqlError).Class & vbCrLf
-            errstr = errstr & "    Number = " & CType(ex.Errors(i), SqlError).Number & vbCrLf
-            errstr = errstr & "     State = " & CType(ex.Errors(i), SqlError).State & vbCrLf
-            errstr = errstr & "    Source = " & CType(ex.Errors(i), SqlError).Source & vbCrLf
-            errstr = errstr & " Procedure = " & CType(ex.Errors(i), SqlError).Procedure & vbCrLf
-            errstr = errstr & "   Line No = " & CType(ex.Errors(i), SqlError).LineNumber & vbCrLf
+            errstr = errstr & "   Message = " & ex.Errors(i).Message & vbCrLf
+            errstr = errstr & "    Server = " & ex.Errors(i).Server & vbCrLf
+            errstr = errstr & "     Class = " & ex.Errors(i).Class & vbCrLf
+            errstr = errstr & "    Number = " & ex.Errors(i).Number & vbCrLf
+            errstr = errstr & "     State = " & ex.Errors(i).State & vbCrLf
+            errstr = errstr & "    Source = " & ex.Errors(i).Source & vbCrLf
+            errstr = errstr & " Procedure = " & ex.Errors(i).Procedure & vbCrLf
+            errstr = errstr & "   Line No = " & ex.Errors(i).LineNumber & vbCrLf
             errstr = errstr & vbCrLf
 
         Next i
@@ -75,10 +75,10 @@ Friend Class errors
 
             errstr = errstr & "OLEDB Error # " & i & vbCrLf
             errstr = errstr & "-------------" & vbCrLf
-            errstr = errstr & "   Message = " & CType(ex.Errors(i), OleDbError).Message & vbCrLf
-            errstr = errstr & "    Native = " & CType(ex.Errors(i), OleDbError).NativeError.ToString & vbCrLf
-            errstr = errstr & " SQL State = " & CType(ex.Errors(i), OleDbError).SQLState.ToString & vbCrLf
-            errstr = errstr & "    Source = " & CType(ex.Errors(i), OleDbError).Source & vbCrLf
+            errstr = errstr & "   Message = " & ex.Errors(i).Message & vbCrLf
+            errstr = errstr & "    Native = " & ex.Errors(i).NativeError.ToString & vbCrLf
+            errstr = errstr & " SQL State = " & ex.Errors(i).SQLState.ToString & vbCrLf
+            errstr = errstr & "    Source = " & ex.Errors(i).Source & vbCrLf
             errstr = errstr & vbCrLf
         Next i
 
@@ -112,9 +112,9 @@ Friend Class errors
 
             errstr = errstr & "OLEDB Error # " & i & vbCrLf
             errstr = errstr & "-------------" & vbCrLf
-            errstr = errstr & "   Message = " & CType(ex.Errors(i), IfxError).Message & vbCrLf
-            errstr = errstr & "    Native = " & CType(ex.Errors(i), IfxError).NativeError.ToString & vbCrLf
-            errstr = errstr & " SQL State = " & CType(ex.Errors(i), IfxError).SQLState.ToString & vbCrLf
+            errstr = errstr & "   Message = " & ex.Errors(i).Message & vbCrLf
+            errstr = errstr & "    Native = " & ex.Errors(i).NativeError.ToString & vbCrLf
+            errstr = errstr & " SQL State = " & ex.Errors(i).SQLState.ToString & vbCrLf
             errstr = errstr & vbCrLf
         Next i
 
