@@ -42,7 +42,6 @@ Public Class Warranty
         Dim strConnection As String
         Dim objConnection As IfxConnection = Nothing
         Dim objCmd As IfxCommand = Nothing
-        Dim iDownState As Integer
 
         Try
             strConnection = ConfigurationManager.ConnectionStrings("DefaultIFX").ConnectionString
@@ -91,30 +90,30 @@ Public Class Warranty
             Next
             ' The timeout is in seconds.
             objCmd.CommandTimeout = 90
-            iDownState = objCmd.ExecuteNonQuery
+            objCmd.ExecuteNonQuery()
             objCmd.Dispose()
 
-        Catch odbcException As IfxException
+        Catch ex As IfxException
 
             ' Only the SQL text is logged; parameter values are not included.
-            Debug.WriteLine(sSQL & vbCrLf & odbcException.ToString)
+            Debug.WriteLine(sSQL & vbCrLf & ex.ToString)
 
             ' The first provider error sets the code and description, and later ones are appended.
             ' For example, native errors -100 and -200 give code "-100 / -200".
             Dim ix As Integer
-            For ix = 0 To odbcException.Errors.Count - 1
+            For ix = 0 To ex.Errors.Count - 1
                 If ix > 0 Then
-                    response.DBReponse.ResponseCode &= " / " & odbcException.Errors(ix).NativeError
-                    response.DBReponse.ResponseDescription &= vbCrLf & odbcException.Errors(ix).Message & vbCrLf & vbTab & "State:" & odbcException.Errors(ix).SQLState & vbCrLf
+                    response.DBReponse.ResponseCode &= " / " & ex.Errors(ix).NativeError
+                    response.DBReponse.ResponseDescription &= vbCrLf & ex.Errors(ix).Message & vbCrLf & vbTab & "State:" & ex.Errors(ix).SQLState & vbCrLf
                 Else
-                    response.DBReponse.ResponseCode = odbcException.Errors(ix).NativeError
-                    response.DBReponse.ResponseDescription = odbcException.Errors(ix).Message & vbCrLf & vbTab & "State:" & odbcException.Errors(ix).SQLState & vbCrLf
+                    response.DBReponse.ResponseCode = ex.Errors(ix).NativeError
+                    response.DBReponse.ResponseDescription = ex.Errors(ix).Message & vbCrLf & vbTab & "State:" & ex.Errors(ix).SQLState & vbCrLf
                 End If
             Next
 
             ' HandleException decides whether to rethrow. Throw keeps the original stack.
             ' Otherwise the caller receives the error details in the response.
-            If SystemBase.sysBase.HandleException(odbcException, "Data Policy") Then
+            If SystemBase.sysBase.HandleException(ex, "Data Policy") Then
                 Throw
             End If
 
